@@ -85,9 +85,9 @@ Class AllAxes
     ''' Public indexes are 1-based (1..6 = XYZABC) while the arrays are 0-based, so ptr outside 1..6
     ''' raises IndexOutOfRangeException.
     ''' </summary>
-    Default Public ReadOnly Property Coord(ByVal ptr As Integer) As Double 'ptr=1...6 = XYZABC'
+    Default Public ReadOnly Property Axis(ByVal ptr As Integer) As Double 'ptr=1...6 = XYZABC'
         Get
-            Coord = _coords(ptr - 1)
+            Axis = _coords(ptr - 1)
         End Get
     End Property
 

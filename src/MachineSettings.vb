@@ -44,10 +44,10 @@ Class MachineSettings
         End Get
     End Property
 
-    Default Public ReadOnly Property AxisEnabled(ByVal ptr As Integer) As Boolean
+    Default Public ReadOnly Property AxisActive(ByVal ptr As Integer) As Boolean
         Get
             ' A slaved axis counts as disabled; ptr outside 1..6 gives False.
-            AxisEnabled = ptr > 0 And ptr < 7 AndAlso _AxisEnabled(ptr - 1) And Not IsSlaveAxis(ptr)
+            AxisActive = ptr > 0 And ptr < 7 AndAlso _AxisEnabled(ptr - 1) And Not IsSlaveAxis(ptr)
         End Get
     End Property
 

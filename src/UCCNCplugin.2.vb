@@ -465,7 +465,7 @@ Partial Public Class UCCNCplugin
       BlowPort = bp : BlowPin = bpn
       ' Editing port or pin while in M42 mode switches the mode to M7 and updates its selected
       ' button.
-      If BlowMode = _BlowerModes.M42 Then BlowMode = _BlowerModes.M7 : SetSelected("BlowMode", BlowMode)
+      If BlowMode = BlowModes.BlowWithOutput Then BlowMode = BlowModes.BlowWithM7 : SetSelected("BlowMode", BlowMode)
     End If
 
     ' Blow time can be changed by the user via a field
@@ -654,7 +654,7 @@ Partial Public Class UCCNCplugin
         MobileAndFixedProbeButtons(Buttonnumber)
 
       Case SaveAsG43ToolOffsetBtn
-        If ProbeMode = _Probe.Modes.hole Or ProbeMode = _Probe.Modes.boss Then
+        If ProbeMode = PMode.CircleInnerProbe Or ProbeMode = PMode.CircleOuterProbe Then
           ' The button stays lit while the G43 offset is written. It works only in hole or boss
           ' mode.
           UC.Switchbutton(True, True, SaveAsG43ToolOffsetBtn)
@@ -737,7 +737,7 @@ Partial Public Class UCCNCplugin
         state = Not UC.Getbuttonstate(Buttonnumber)
         Select Case Buttonnumber
           ' In M42 mode the output is set off again after the polarity flip.
-          Case BlowActiveLowBtn : BlowActiveLow = state : If BlowMode = _BlowerModes.M42 Then SetBlowerOutput(False)
+          Case BlowActiveLowBtn : BlowActiveLow = state : If BlowMode = BlowModes.BlowWithOutput Then SetBlowerOutput(False)
         End Select
         UC.Switchbutton(True, state, Buttonnumber)
 

@@ -315,13 +315,13 @@ Partial Public Class UCCNCplugin
 		Next
 
 		VarsToFields()
-		If (BlowMode = BlowerModes.FromGCode) Then
+		If (BlowMode = BlowModes.BlowWithOutput) Then
 			' A G-code controlled blower with an invalid port or pin falls back to no blower; a
 			' valid one starts switched off.
 			If (UC.IsValidPortPin(BlowPort, BlowPin, True)) Then
 				SetBlowerOutput(False)
 			Else
-				BlowMode = BlowerModes.None
+				BlowMode = BlowModes.NoBlow
 			End If
 		End If
 
@@ -344,7 +344,7 @@ Partial Public Class UCCNCplugin
 	End Sub
 
 	Private Sub SetParametersToDefault()
-		ProbeMode = PMode.SingleTouch
+		ProbeMode = PMode.SimpleProbe
 
 		ToolProbeMode = Adv.UseTLS
 		ToolAxis = Axis.aNone
@@ -439,12 +439,12 @@ Partial Public Class UCCNCplugin
 		LimitTraverseSpeed = False
 		TraverseSpeedLimit = 0
 
-		BlowMode = BlowerModes.None
+		BlowMode = BlowModes.NoBlow
 		BlowPort = 0
 		BlowPin = 0
 		BlowActiveLow = False
 		BlowTime = 0
-		BlowType = BlowerTypeCodes.P
+		BlowType = BlowTypes.ToolProbes
 		SeparateSettingsPerMode = False
 		ReferenceToolNumber = -1
 		ReferenceProbeMach = 0
@@ -481,7 +481,7 @@ Partial Public Class UCCNCplugin
 		Dim MobileAxes As Boolean
 
 		Try
-			ProbeRWS.Read("Mode", ProbeMode, PMode.SingleTouch)
+			ProbeRWS.Read("Mode", ProbeMode, PMode.SimpleProbe)
 
 			'short version: ToolProbeMode, ToolAxis, ToolP
 			If ProbeRWS.Read(axname, "Tool", 3) Then
@@ -604,7 +604,7 @@ Partial Public Class UCCNCplugin
 			ProbeRWS.Read("TraverseSpeedLimit", TraverseSpeedLimit, 0)
 			If ProbeRWS.Read(axname, "Blower", 3) Then
 				i = 0
-				ProbeRWS.TryParse(axname(PostInc(i)), BlowMode, BlowerModes.None)
+				ProbeRWS.TryParse(axname(PostInc(i)), BlowMode, BlowModes.NoBlow)
 				ProbeRWS.TryParse(axname(PostInc(i)), BlowTime, 0)
 				ProbeRWS.TryParse(axname(PostInc(i)), BlowType, 1)
 			End If

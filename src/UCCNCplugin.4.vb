@@ -153,47 +153,47 @@ Partial Public Class UCCNCplugin
 
     ' The three value fields are shared by all modes. Fields the mode does not use are set to 0.
     Select Case ProbeMode
-      Case PMode.Tool
+      Case PMode.ToolProbe
         UC.Setfield(True, ToolP, Axis1PFld)
         UC.Setfield(True, 0, Axis2PFld)
         UC.Setfield(True, 0, Axis3CFld)
-      Case PMode.Simple
+      Case PMode.SimpleProbe
         UC.Setfield(True, SimpleP, Axis1PFld)
         UC.Setfield(True, 0, Axis2PFld)
         UC.Setfield(True, 0, Axis3CFld)
-      Case PMode.Angle
+      Case PMode.AngleProbe
         UC.Setfield(True, AngleP, Axis1PFld)
         UC.Setfield(True, 0, Axis2PFld)
         UC.Setfield(True, AngleC, Axis3CFld)
-      Case PMode.Pocket
+      Case PMode.PocketProbe
         UC.Setfield(True, PocketP, Axis1PFld)
         UC.Setfield(True, 0, Axis2PFld)
         UC.Setfield(True, 0, Axis3CFld)
-      Case PMode.Outer
+      Case PMode.OuterProbe
         UC.Setfield(True, OuterP, Axis1PFld)
         UC.Setfield(True, 0, Axis2PFld)
         UC.Setfield(True, OuterC, Axis3CFld)
-      Case PMode.InnerCorner
+      Case PMode.InnerCornerProbe
         UC.Setfield(True, InnerCornerP1, Axis1PFld)
         UC.Setfield(True, InnerCornerP2, Axis2PFld)
         UC.Setfield(True, 0, Axis3CFld)
-      Case PMode.OuterCorner
+      Case PMode.OuterCornerProbe
         UC.Setfield(True, OuterCornerP1, Axis1PFld)
         UC.Setfield(True, OuterCornerP2, Axis2PFld)
         UC.Setfield(True, 0, Axis3CFld)
-      Case PMode.RectInner
+      Case PMode.RectInnerProbe
         UC.Setfield(True, RectInnerP1, Axis1PFld)
         UC.Setfield(True, RectInnerP2, Axis2PFld)
         UC.Setfield(True, 0, Axis3CFld)
-      Case PMode.CircleInner
+      Case PMode.CircleInnerProbe
         UC.Setfield(True, CircleInnerP1, Axis1PFld)
         UC.Setfield(True, CircleInnerP2, Axis2PFld)
         UC.Setfield(True, 0, Axis3CFld)
-      Case PMode.RectOuter
+      Case PMode.RectOuterProbe
         UC.Setfield(True, RectOuterP1, Axis1PFld)
         UC.Setfield(True, RectOuterP2, Axis2PFld)
         UC.Setfield(True, RectOuterC, Axis3CFld)
-      Case PMode.CircleOuter
+      Case PMode.CircleOuterProbe
         UC.Setfield(True, CircleOuterP1, Axis1PFld)
         UC.Setfield(True, CircleOuterP2, Axis2PFld)
         UC.Setfield(True, CircleOuterC, Axis3CFld)
@@ -263,17 +263,17 @@ Partial Public Class UCCNCplugin
     ' Only the fields the current mode uses are copied back, so zeros in unused fields never
     ' overwrite another mode's values. Case Else stores nothing.
     Select Case ProbeMode
-      Case PMode.Tool : ToolP = pAxis1P
-      Case PMode.Simple : SimpleP = pAxis1P
-      Case PMode.Angle : AngleP = pAxis1P : AngleC = pAxisCC
-      Case PMode.Pocket : PocketP = pAxis1P
-      Case PMode.Outer : OuterP = pAxis1P : OuterC = pAxisCC
-      Case PMode.InnerCorner : InnerCornerP1 = pAxis1P : InnerCornerP2 = pAxis2P
-      Case PMode.OuterCorner : OuterCornerP1 = pAxis1P : OuterCornerP2 = pAxis2P
-      Case PMode.RectInner : RectInnerP1 = pAxis1P : RectInnerP2 = pAxis2P
-      Case PMode.CircleInner : CircleInnerP1 = pAxis1P : CircleInnerP2 = pAxis2P
-      Case PMode.RectOuter : RectOuterP1 = pAxis1P : RectOuterP2 = pAxis2P : RectOuterC = pAxisCC
-      Case PMode.CircleOuter : CircleOuterP1 = pAxis1P : CircleOuterP2 = pAxis2P : CircleOuterC = pAxisCC
+      Case PMode.ToolProbe : ToolP = pAxis1P
+      Case PMode.SimpleProbe : SimpleP = pAxis1P
+      Case PMode.AngleProbe : AngleP = pAxis1P : AngleC = pAxisCC
+      Case PMode.PocketProbe : PocketP = pAxis1P
+      Case PMode.OuterProbe : OuterP = pAxis1P : OuterC = pAxisCC
+      Case PMode.InnerCornerProbe : InnerCornerP1 = pAxis1P : InnerCornerP2 = pAxis2P
+      Case PMode.OuterCornerProbe : OuterCornerP1 = pAxis1P : OuterCornerP2 = pAxis2P
+      Case PMode.RectInnerProbe : RectInnerP1 = pAxis1P : RectInnerP2 = pAxis2P
+      Case PMode.CircleInnerProbe : CircleInnerP1 = pAxis1P : CircleInnerP2 = pAxis2P
+      Case PMode.RectOuterProbe : RectOuterP1 = pAxis1P : RectOuterP2 = pAxis2P : RectOuterC = pAxisCC
+      Case PMode.CircleOuterProbe : CircleOuterP1 = pAxis1P : CircleOuterP2 = pAxis2P : CircleOuterC = pAxisCC
     End Select
 
     pAxis1 = GetSelected("Axis1")
@@ -298,35 +298,35 @@ Partial Public Class UCCNCplugin
         ' The choice is kept per mode, so SetProbeMode can restore it when the mode is selected
         ' again.
         Select Case ProbeMode
-          Case PMode.Tool : ToolAxis = keygroup.Selected
-          Case PMode.Simple : SimpleAxis = keygroup.Selected
-          Case PMode.Angle : AnglePAxis = keygroup.Selected
-          Case PMode.Pocket : PocketAxis = keygroup.Selected
-          Case PMode.Outer : OuterPAxis = keygroup.Selected
-          Case PMode.InnerCorner : InnerCornerAxis1 = keygroup.Selected
-          Case PMode.OuterCorner : OuterCornerAxis1 = keygroup.Selected
-          Case PMode.RectInner : RectInnerAxis1 = keygroup.Selected
-          Case PMode.CircleInner : CircleInnerAxis1 = keygroup.Selected
-          Case PMode.RectOuter : RectOuterAxis1 = keygroup.Selected
-          Case PMode.CircleOuter : CircleOuterAxis1 = keygroup.Selected
+          Case PMode.ToolProbe : ToolAxis = keygroup.Selected
+          Case PMode.SimpleProbe : SimpleAxis = keygroup.Selected
+          Case PMode.AngleProbe : AnglePAxis = keygroup.Selected
+          Case PMode.PocketProbe : PocketAxis = keygroup.Selected
+          Case PMode.OuterProbe : OuterPAxis = keygroup.Selected
+          Case PMode.InnerCornerProbe : InnerCornerAxis1 = keygroup.Selected
+          Case PMode.OuterCornerProbe : OuterCornerAxis1 = keygroup.Selected
+          Case PMode.RectInnerProbe : RectInnerAxis1 = keygroup.Selected
+          Case PMode.CircleInnerProbe : CircleInnerAxis1 = keygroup.Selected
+          Case PMode.RectOuterProbe : RectOuterAxis1 = keygroup.Selected
+          Case PMode.CircleOuterProbe : CircleOuterAxis1 = keygroup.Selected
         End Select
       Case "AXIS2"
         pAxis2 = keygroup.Selected
         Select Case ProbeMode
-          Case PMode.InnerCorner : InnerCornerAxis2 = keygroup.Selected
-          Case PMode.OuterCorner : OuterCornerAxis2 = keygroup.Selected
-          Case PMode.RectInner : RectInnerAxis2 = keygroup.Selected
-          Case PMode.CircleInner : CircleInnerAxis2 = keygroup.Selected
-          Case PMode.RectOuter : RectOuterAxis2 = keygroup.Selected
-          Case PMode.CircleOuter : CircleOuterAxis2 = keygroup.Selected
+          Case PMode.InnerCornerProbe : InnerCornerAxis2 = keygroup.Selected
+          Case PMode.OuterCornerProbe : OuterCornerAxis2 = keygroup.Selected
+          Case PMode.RectInnerProbe : RectInnerAxis2 = keygroup.Selected
+          Case PMode.CircleInnerProbe : CircleInnerAxis2 = keygroup.Selected
+          Case PMode.RectOuterProbe : RectOuterAxis2 = keygroup.Selected
+          Case PMode.CircleOuterProbe : CircleOuterAxis2 = keygroup.Selected
         End Select
       Case "AXISC"
         pAxisC = keygroup.Selected
         Select Case ProbeMode
-          Case PMode.Angle : AngleCAxis = keygroup.Selected
-          Case PMode.Outer : OuterCAxis = keygroup.Selected
-          Case PMode.RectOuter : RectOuterAxisC = keygroup.Selected
-          Case PMode.CircleOuter : CircleOuterAxisC = keygroup.Selected
+          Case PMode.AngleProbe : AngleCAxis = keygroup.Selected
+          Case PMode.OuterProbe : OuterCAxis = keygroup.Selected
+          Case PMode.RectOuterProbe : RectOuterAxisC = keygroup.Selected
+          Case PMode.CircleOuterProbe : CircleOuterAxisC = keygroup.Selected
         End Select
       Case "TOOLPROBEMODE"
         ToolProbeMode = keygroup.Selected
@@ -364,23 +364,23 @@ Partial Public Class UCCNCplugin
     ProbeMode = newprobemode
 
     Select Case ProbeMode
-      Case PMode.Tool
+      Case PMode.ToolProbe
         DisableGroup("Axis1")
         DisableGroup("Axis2")
         DisableGroup("AxisC")
-      Case PMode.Simple, PMode.Pocket
+      Case PMode.SimpleProbe, PMode.PocketProbe
         EnableGroup("Axis1")
         DisableGroup("Axis2")
         DisableGroup("AxisC")
-      Case PMode.Angle, PMode.Outer
+      Case PMode.AngleProbe, PMode.OuterProbe
         EnableGroup("Axis1")
         DisableGroup("Axis2")
         EnableGroup("AxisC")
-      Case PMode.InnerCorner, PMode.OuterCorner, PMode.RectInner, PMode.CircleInner
+      Case PMode.InnerCornerProbe, PMode.OuterCornerProbe, PMode.RectInnerProbe, PMode.CircleInnerProbe
         EnableGroup("Axis1")
         EnableGroup("Axis2")
         DisableGroup("AxisC")
-      Case PMode.RectOuter, PMode.CircleOuter
+      Case PMode.RectOuterProbe, PMode.CircleOuterProbe
         EnableGroup("Axis1")
         EnableGroup("Axis2")
         EnableGroup("AxisC")
@@ -391,50 +391,50 @@ Partial Public Class UCCNCplugin
     End Select
 
     Select Case ProbeMode
-      Case PMode.Tool
+      Case PMode.ToolProbe
         ' Tool mode recomputes its axis from the current plane each time it is entered, so an
         ' earlier Tool axis choice is not restored. Plane 0 gives 3 and plane 2 gives 1.
         ToolAxis = 3 - LastModals.Plane ' valid default choice
         SetSelected("Axis1", ToolAxis)
         SetSelected("Axis2", 0)
         SetSelected("AxisC", 0)
-      Case PMode.Simple
+      Case PMode.SimpleProbe
         SetSelected("Axis1", SimpleAxis)
         SetSelected("Axis2", 0)
         SetSelected("AxisC", 0)
-      Case PMode.Angle
+      Case PMode.AngleProbe
         SetSelected("Axis1", AnglePAxis)
         SetSelected("Axis2", 0)
         SetSelected("AxisC", AngleCAxis)
-      Case PMode.Pocket
+      Case PMode.PocketProbe
         SetSelected("Axis1", PocketAxis)
         SetSelected("Axis2", 0)
         SetSelected("AxisC", 0)
-      Case PMode.Outer
+      Case PMode.OuterProbe
         SetSelected("Axis1", OuterPAxis)
         SetSelected("Axis2", 0)
         SetSelected("AxisC", OuterCAxis)
-      Case PMode.InnerCorner
+      Case PMode.InnerCornerProbe
         SetSelected("Axis1", InnerCornerAxis1)
         SetSelected("Axis2", InnerCornerAxis2)
         SetSelected("AxisC", 0)
-      Case PMode.OuterCorner
+      Case PMode.OuterCornerProbe
         SetSelected("Axis1", OuterCornerAxis1)
         SetSelected("Axis2", OuterCornerAxis2)
         SetSelected("AxisC", 0)
-      Case PMode.RectInner
+      Case PMode.RectInnerProbe
         SetSelected("Axis1", RectInnerAxis1)
         SetSelected("Axis2", RectInnerAxis2)
         SetSelected("AxisC", 0)
-      Case PMode.CircleInner
+      Case PMode.CircleInnerProbe
         SetSelected("Axis1", CircleInnerAxis1)
         SetSelected("Axis2", CircleInnerAxis2)
         SetSelected("AxisC", 0)
-      Case PMode.RectOuter
+      Case PMode.RectOuterProbe
         SetSelected("Axis1", RectOuterAxis1)
         SetSelected("Axis2", RectOuterAxis2)
         SetSelected("AxisC", RectOuterAxisC)
-      Case PMode.CircleOuter
+      Case PMode.CircleOuterProbe
         SetSelected("Axis1", CircleOuterAxis1)
         SetSelected("Axis2", CircleOuterAxis2)
         SetSelected("AxisC", CircleOuterAxisC)

@@ -35,12 +35,12 @@ Partial Public Class UCCNCplugin
             Case PMode.AngleProbe
                 FullMsg = "Probe " & Axis1Name & ", move back" & ", move C in " & AxisCName & ", probe " & Axis1Name & ", move back"
                 If pAxis1 = pAxisC Then FullMsg = "! " & FullMsg
-            Case PMode.Pocket
+            Case PMode.PocketProbe
                 FullMsg = "Find center in " & Axis1Name
-            Case PMode.Outer
+            Case PMode.OuterProbe
                 FullMsg = "Find outer center in " & Axis1Name
                 If pAxis1 = pAxisC Then FullMsg = "! " & FullMsg
-            Case PMode.InnerCorner
+            Case PMode.InnerCornerProbe
                 Select Case InnerCornerSelect
                     Case 1
                         FullMsg = "Probe -" & Axis1Name & ", move back, probe -" & Axis2Name & ", move back"
@@ -52,7 +52,7 @@ Partial Public Class UCCNCplugin
                         FullMsg = "Probe +" & Axis2Name & ", move back, probe -" & Axis1Name & ", move back"
                 End Select
                 If pAxis1 = pAxis2 Then FullMsg = "! " & FullMsg
-            Case PMode.OuterCorner
+            Case PMode.OuterCornerProbe
                 Select Case OuterCornerSelect
                     Case 1
                         FullMsg = "Move P1 in " & Axis1Name & ", probe +" & Axis2Name & " move back, move P2 in " & Axis2Name & ", probe +" & Axis1Name & ", move back"
@@ -64,16 +64,16 @@ Partial Public Class UCCNCplugin
                         FullMsg = "Move -P2 in " & Axis2Name & ", probe +" & Axis1Name & " move back, move P1 in " & Axis1Name & ", probe -" & Axis2Name & ", move back"
                 End Select
                 If pAxis1 = pAxis2 Then FullMsg = "! " & FullMsg
-            Case PMode.RectInner
+            Case PMode.RectInnerProbe
                 FullMsg = "Find center in " & Axis1Name & ", find center in " & Axis2Name
                 If pAxis1 = pAxis2 Then FullMsg = "! " & FullMsg
-            Case PMode.CircleInner
+            Case PMode.CircleInnerProbe
                 FullMsg = "Quick find center in " & Axis2Name & ", find center in " & Axis1Name & ", find center in " & Axis2Name
                 If pAxis1 = pAxis2 Then FullMsg = "! " & FullMsg
-            Case PMode.RectOuter
+            Case PMode.RectOuterProbe
                 FullMsg = "Find outer center in " & Axis1Name & ", find outer center in " & Axis2Name
                 If pAxis1 = pAxis2 Then FullMsg = "! " & FullMsg
-            Case PMode.CircleOuter
+            Case PMode.CircleOuterProbe
                 FullMsg = "Quick find outer center in " & Axis2Name & ", find outer center in " & Axis1Name & ", find outer center in " & Axis2Name
                 If pAxis1 = pAxis2 Then FullMsg = "! " & FullMsg
         End Select
@@ -297,21 +297,21 @@ Partial Public Class UCCNCplugin
                 Res = ProbeSimple()
             Case PMode.AngleProbe
                 Res = ProbeAngle()
-            Case PMode.Pocket
+            Case PMode.PocketProbe
                 Res = ProbePocket()
-            Case PMode.Outer
+            Case PMode.OuterProbe
                 Res = ProbeOuter()
-            Case PMode.InnerCorner
+            Case PMode.InnerCornerProbe
                 Res = ProbeInnerCorner()
-            Case PMode.OuterCorner
+            Case PMode.OuterCornerProbe
                 Res = ProbeOuterCorner()
-            Case PMode.RectInner
+            Case PMode.RectInnerProbe
                 Res = ProbeRectInner()
-            Case PMode.CircleInner
+            Case PMode.CircleInnerProbe
                 Res = ProbeCircleInner()
-            Case PMode.RectOuter
+            Case PMode.RectOuterProbe
                 Res = ProbeRectOuter()
-            Case PMode.CircleOuter
+            Case PMode.CircleOuterProbe
                 Res = ProbeCircleOuter()
         End Select
 
@@ -329,7 +329,7 @@ Partial Public Class UCCNCplugin
     ''' </summary>
     Private Function CheckParameters() As Boolean
         Select Case ProbeMode
-            Case PMode.ToolProbe, PMode.SimpleProbe, PMode.Pocket
+            Case PMode.ToolProbe, PMode.SimpleProbe, PMode.PocketProbe
                 If ProbeMode = PMode.ToolProbe And ToolProbeMode = TPMode.None Then
                     DebugInfoStat("Tool probe mode not selected!")
                     Return False
@@ -338,7 +338,7 @@ Partial Public Class UCCNCplugin
                     DebugInfoStat("Axis1 not selected!")
                     Return False
                 End If
-            Case PMode.AngleProbe, PMode.Outer
+            Case PMode.AngleProbe, PMode.OuterProbe
                 If pAxis1 = 0 Or pAxisC = 0 Then
                     DebugInfoStat("Axis1 or Clearance axis not selected!")
                     Return False
@@ -347,12 +347,12 @@ Partial Public Class UCCNCplugin
                     DebugInfoStat("Axis1 and Clearance axis must be the different!")
                     Return False
                 End If
-            Case PMode.InnerCorner, PMode.OuterCorner, PMode.RectInner, PMode.CircleInner
-                If ProbeMode = PMode.InnerCorner And InnerCornerSelect = 0 Then
+            Case PMode.InnerCornerProbe, PMode.OuterCornerProbe, PMode.RectInnerProbe, PMode.CircleInnerProbe
+                If ProbeMode = PMode.InnerCornerProbe And InnerCornerSelect = 0 Then
                     DebugInfoStat("Corner not selected!")
                     Return False
                 End If
-                If ProbeMode = PMode.OuterCorner And OuterCornerSelect = 0 Then
+                If ProbeMode = PMode.OuterCornerProbe And OuterCornerSelect = 0 Then
                     DebugInfoStat("Corner not selected!")
                     Return False
                 End If
@@ -364,7 +364,7 @@ Partial Public Class UCCNCplugin
                     DebugInfoStat("Axis1 and Axis2 must be the different!")
                     Return False
                 End If
-            Case PMode.RectOuter, PMode.CircleOuter
+            Case PMode.RectOuterProbe, PMode.CircleOuterProbe
                 If pAxis1 = 0 Or pAxis2 = 0 Or pAxisC = 0 Then
                     DebugInfoStat("Axis1, Axis2 or Clearance axis not selected!")
                     Return False
@@ -379,29 +379,29 @@ Partial Public Class UCCNCplugin
         End Select
 
         Select Case ProbeMode
-            Case PMode.ToolProbe, PMode.SimpleProbe, PMode.Pocket
+            Case PMode.ToolProbe, PMode.SimpleProbe, PMode.PocketProbe
                 If pAxis1P = 0.0 Then
                     DebugInfoStat("P1 must not be zero!")
                     Return False
                 End If
-            Case PMode.AngleProbe, PMode.Outer
+            Case PMode.AngleProbe, PMode.OuterProbe
                 If pAxis1P = 0.0 Or pAxisCC = 0.0 Then
                     DebugInfoStat("P1 and C must not be zero!")
                     Return False
                 End If
             ' Corners take the direction from the corner number, so P1 and P2 must be positive
             ' magnitudes. The other modes reject only zero and accept either sign.
-            Case PMode.InnerCorner, PMode.OuterCorner
+            Case PMode.InnerCornerProbe, PMode.OuterCornerProbe
                 If pAxis1P <= 0.0 Or pAxis2P <= 0.0 Then
                     DebugInfoStat("P1 and P2 must be positive!")
                     Return False
                 End If
-            Case PMode.RectInner, PMode.CircleInner
+            Case PMode.RectInnerProbe, PMode.CircleInnerProbe
                 If pAxis1P = 0.0 Or pAxis2P = 0.0 Then
                     DebugInfoStat("P1 and P2 must not be zero!")
                     Return False
                 End If
-            Case PMode.RectOuter, PMode.CircleOuter
+            Case PMode.RectOuterProbe, PMode.CircleOuterProbe
                 If pAxis1P = 0.0 Or pAxis2P = 0.0 Or pAxisCC = 0.0 Then
                     DebugInfoStat("P1, P2 and C must not be zero!")
                     Return False
@@ -497,9 +497,9 @@ Partial Public Class UCCNCplugin
         Select Case ProbeMode
             Case PMode.ToolProbe
                 msg1 &= ", ToolProbeMode is " & ToolProbeMode.ToString
-            Case PMode.InnerCorner
+            Case PMode.InnerCornerProbe
                 msg1 &= ", Corner is " & InnerCornerSelect.ToString
-            Case PMode.OuterCorner
+            Case PMode.OuterCornerProbe
                 msg1 &= ", Corner is " & OuterCornerSelect.ToString
         End Select
         msg1 &= vbCrLf

@@ -3,16 +3,6 @@ Imports System.Windows.Forms
 
 Partial Public Class UCCNCplugin
 
-#Region "Constants"
-    Friend Const _ProbeLED = &H25
-    Friend Const _XHomedLED = 86 - 30 'Input for X-homed LED
-    Friend Const _DisplayDecimalsField = 15 * 13
-    Friend Const _ToolOffsetZField = 139 + 15 + 15
-    Friend Const _WorkOffsetFields = 76 + 19 * 3
-    Friend Const _WorkCoords = 73 + 12 * 2
-    Friend Const _MachCoordFields = 800 + 31 + 20 + 20
-
-#End Region
 
     ' Settings
 
@@ -551,9 +541,9 @@ Partial Public Class UCCNCplugin
     Private Function Blower() As Boolean
         Dim CodeList As New List(Of String)
         ' Blowing needs a mode other than None, and either a tool probe or BlowType Both.
-        Dim DoBlow As Boolean = BlowMode > BlowModes.None And _
+        Dim DoBlow As Boolean = BlowMode > BlowModes.NoBlow And _
                                     (IsToolProbe Or _
-                                       BlowType = BlowTypes.Both)
+                                       BlowType = BlowTypes.AllProbes)
         Dim Result As Boolean = True
         Dim PrMode As PMode = ProbeMode
         Dim BMode As BlowModes = BlowMode
@@ -568,7 +558,7 @@ Partial Public Class UCCNCplugin
             CodeList.Clear()
             UC.Switchbutton(True, True, BlowerBtn)
             Select Case BlowMode
-                Case BlowModes.Flood
+                Case BlowModes.BlowWithM7
                     ' The coolant on-delay counts toward the blow time, e.g. 2 s with a 0.5 s M7
                     ' delay dwells 1.5 s. If the delay is at least the blow time, no dwell is
                     ' added.
@@ -577,13 +567,13 @@ Partial Public Class UCCNCplugin
                     If TimeLeft > 0 Then CodeList.Add("G04 P" & TimeLeft.ToString("F4"))
                     CodeList.Add("M09")
                     Result = CodeListSync(CodeList)
-                Case BlowModes.Mist
+                Case BlowModes.BlowWithM8
                     TimeLeft = TimeLeft - M8OnDelay
                     CodeList.Add("M08")
                     If TimeLeft > 0 Then CodeList.Add("G04 P" & TimeLeft.ToString("F4"))
                     CodeList.Add("M09")
                     Result = CodeListSync(CodeList)
-                Case BlowModes.Outpin
+                Case BlowModes.BlowWithOutput
                     SetBlowerOutput(True)
                     If TimeLeft > 0 Then
                         CodeList.Add("G04 P" & TimeLeft.ToString("F4"))

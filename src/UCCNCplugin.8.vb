@@ -38,6 +38,29 @@ Partial Public Class UCCNCplugin
         CircleOuterProbe
     End Enum
 
+    ' Tool probe modes, as the three ToolProbeMode buttons select them
+    Friend Enum TPMode
+        None = 0
+        Touch = 1
+        Mobile = 2
+        Fixed = 3
+    End Enum
+
+    Friend Enum Adv
+        SelGL0 = 0      ' no corner selected
+        UseTLS = 1      ' default tool probe mode: touch
+    End Enum
+
+    Friend Enum Axis
+        aNone = 0       ' no axis, as AxisFromName gives
+    End Enum
+
+    ' Axis numbers as MSettings indexes them
+    Friend Enum AxisSetting
+        Axis1 = 1
+        AxisC = 6
+    End Enum
+
 #End Region
 
     ' plugin interface
@@ -270,7 +293,7 @@ Partial Public Class UCCNCplugin
                     If Not _debug Then
                         Return False
                     End If
-                    Return True
+                    Return CodeSync(_p2)
 
                 Case Else
                     Exit Select

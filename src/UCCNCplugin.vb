@@ -579,15 +579,6 @@ Partial Public Class UCCNCplugin
 	Private LastOffsets(42) As Double
 
 	' Mobile tool offsets
-	Private Class MobileToolOffsetData
-		Friend ToolNo As Integer
-		Private Offset As AllAxes
-
-		Friend Sub New(TempTool As Integer, TempOffset As AllAxes)
-			ToolNo = TempTool
-			Offset = TempOffset
-		End Sub
-	End Class
 	Private MobileToolOffsetList As New List(Of MobileToolOffsetData)
 	Private MobileToolOffset As AllAxes = New AllAxes(Me)
 	Private CurrentToolHasOffset As Boolean = False
