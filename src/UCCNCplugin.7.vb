@@ -692,8 +692,9 @@ Partial Public Class UCCNCplugin
         Return UC.GetLED(_XHomedLED + Axis - 1)
     End Function
     Friend Function AxisFromName(ByVal sAxis As String) As Integer
-        ' Returns 1 to 6 for X to C, and 0 for a name not found in XYZABC.
-        Return InStr("XYZABC", sAxis)
+        ' Returns 1 to 6 for X to C, and 0 for a name not found in XYZABC, the empty name of no
+        ' axis included.
+        Return If(sAxis = "", 0, InStr("XYZABC", sAxis))
     End Function
     Private Function AxisName(ByVal Axis As Integer) As String
         ' Axes outside 1 to 6 give an empty name.

@@ -54,7 +54,7 @@ Namespace Plugininterface
         Private ReadOnly ProfilePath As String
         Private ReadOnly Mach(5) As Double
         Private Motion As String = "G0", Plane As String = "G17", DistMode As String = "G90", FeedMode As String = "G94"
-        Private Fixture As Integer = 1
+        Private Fixture As Integer = 1, ShownLayer As Integer = -1
         Private Feed As Double
         Private Stopped, Moving, GUIDisabled, JogDisabled As Boolean
 
@@ -216,8 +216,9 @@ Namespace Plugininterface
             SetLED(disable, ProbeRadiusLED)
         End Sub
 
+        ''' <summary>Reports the layer when it changes.</summary>
         Public Sub selectlayer(ByVal isAS3 As Boolean, ByVal layer As Integer)
-            Report("layer " & layer)
+            If layer <> Interlocked.Exchange(ShownLayer, layer) Then Report("layer " & layer)
         End Sub
 
         Public Function Getbuttonsdescriptions() As List(Of Functionproperties)
@@ -329,14 +330,14 @@ Namespace Plugininterface
             End SyncLock
         End Function
 
-        Public Sub Codesync(ByVal code As String)
-            Codelist(New List(Of String) From {code})
+        Public Sub Codesync(ByVal line As String)
+            Codelist(New List(Of String) From {line})
         End Sub
 
         ''' <summary>Runs the lines in order; a stop ends the list.</summary>
-        Public Sub Codelist(ByVal code As List(Of String))
+        Public Sub Codelist(ByVal lines As List(Of String))
             Stopped = False
-            For Each line In code
+            For Each line In lines
                 If Stopped Then Exit For
                 SyncLock Code
                     Code.Add(line)

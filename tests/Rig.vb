@@ -27,6 +27,7 @@ Public Class Rig
         If setup IsNot Nothing Then setup(UC)
         Plugin = New UCCNCplugin
         Plugin.Init_event(UC)
+        Plugin.Loop_event()
     End Sub
 
     ''' <summary>Presses a button as the host does, on a thread of its own, and waits for it a little.</summary>
@@ -37,9 +38,11 @@ Public Class Rig
         Return t
     End Function
 
+    ''' <summary>Types into a field; the host's loop then runs once, as it would within 25 ms.</summary>
     Public Sub Type(ByVal field As Integer, ByVal text As String)
         UC.Setfieldtext(True, text, field)
         Plugin.Textfieldtexttyped_event(field, True, text)
+        Plugin.Loop_event()
     End Sub
 
     Public Function Field(ByVal number As Integer) As String
