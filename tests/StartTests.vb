@@ -92,7 +92,7 @@ Public Class StartTests
         rig.UC.Switchbutton(True, True, 168)
         rig.Press(168)
         Assert.Equal("0.0000", rig.Field(2720))
-        Threading.Thread.Sleep(100)
+        Threading.Thread.Sleep(500)
         rig.UC.Switchbutton(True, False, 168)
         rig.WaitFor(Function() rig.Field(2720) = "0.00")
     End Sub
