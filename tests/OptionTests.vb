@@ -135,12 +135,12 @@ Public Class OptionTests
         rig.Type(2734, "5")
         rig.UC.Codesync("G53 G0 X40 Y40 Z-20")
         rig.Press(858)
-        rig.WaitFor(Function() rig.UC.Getfielddouble(True, 873) = 10)
+        rig.WaitFor(Function() rig.UC.Getfielddouble(True, 873) = 10 AndAlso Not rig.UC.Getbuttonstate(858))
         Assert.Contains("G00 G53 Z5.000000|G0 G53 X-5.000000 Y3.000000|G00 G53 Z10.000000", rig.Code())
         rig.Msg("Emulator:on")
         rig.UC.Codesync("G53 G0 X40 Y40 Z-20")
         rig.Press(858)
-        rig.WaitFor(Function() rig.UC.Getfielddouble(True, 872) = 3)
+        rig.WaitFor(Function() rig.UC.Getfielddouble(True, 872) = 3 AndAlso Not rig.UC.Getbuttonstate(858))
         Assert.EndsWith("G00 G53 Z10.000000|G00 G53 X-5.000000|G00 G53 Y3.000000", rig.Code())
     End Sub
 End Class

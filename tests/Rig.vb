@@ -31,7 +31,7 @@ Public Class Rig
     End Sub
 
     ''' <summary>Presses a button as the host does, on a thread of its own, and waits for it a little.</summary>
-    Public Function Press(ByVal button As Integer, Optional ByVal wait As Integer = 2000) As Thread
+    Public Function Press(ByVal button As Integer, Optional ByVal wait As Integer = 10000) As Thread
         Dim t As New Thread(Sub() Plugin.Buttonpress_event(button, True))
         t.Start()
         t.Join(wait)

@@ -65,7 +65,7 @@ Public Class ToolTests
         rig.UC.Codesync("G53 G0 X0 Z-35")
         rig.Press(849)
         Assert.True(rig.UC.GetLED(309))
-        rig.Press(850, 5000)
+        rig.Press(850)
         Assert.True(rig.UC.GetLED(309))
         rig.UC.Codesync("G53 G0 X-50 Z0")
         rig.Probe()
