@@ -590,9 +590,9 @@ Partial Public Class UCCNCplugin
 			ProbeRWS.Read("SafeX", pSafeX, 0)
 			ProbeRWS.Read("SafeY", pSafeY, 0)
 			ProbeRWS.Read("SafeZ", pSafeZ, 0)
-			ProbeRWS.Read("SafeXPositive", SafeXPositive, False)
-			ProbeRWS.Read("SafeYPositive", SafeYPositive, False)
-			ProbeRWS.Read("SafeZPositive", SafeZPositive, False)
+			ProbeRWS.Read("SafeXPositive", SafeXPositive, True)
+			ProbeRWS.Read("SafeYPositive", SafeYPositive, True)
+			ProbeRWS.Read("SafeZPositive", SafeZPositive, True)
 
 			ProbeRWS.Read("SaveMobileProbePos", SaveMobileProbePos, False)
 			ProbeRWS.Read("SaveWpReferences", SaveWpReferences, False)

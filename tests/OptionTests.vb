@@ -131,7 +131,7 @@ Public Class OptionTests
                                      uc.Setfield(True, 3, 22)
                                      uc.Setfield(True, 10, 37)
                                  End Sub)
-        rig.Press(871)
+        Assert.True(Enumerable.Range(869, 3).All(Function(b) rig.UC.Getbuttonstate(b)))
         rig.Type(2734, "5")
         rig.UC.Codesync("G53 G0 X40 Y40 Z-20")
         rig.Press(858)
