@@ -5,7 +5,7 @@ Class LineSplitter
     ''' An axis letter with an optional sign and a number using '.' or ',' as the decimal mark, or a
     ''' lone "s", or the "@" end mark.
     ''' </summary>
-    Private Const sControlsPattern = "(([abcxyz]\s*[+-]?([0-9]+([\.,][0-9]*)?|[\.,][0-9]+)\s*)|(s)|(@))"
+    Private Const sControlsPattern = "(([abcxyz]\s*[+-]?([0-9]+([\.,][0-9]*)?|[\.,][0-9]+)\s*)|(s\s*)|(@))"
 
     Shared Function GetCoordsFromLine(ByVal sor As String, ByRef Axes As AllAxes) As Boolean
 
@@ -57,44 +57,44 @@ Class LineSplitter
             v = v.Replace(" ", "")
             a = Left(v, 1)
             If a = "A" Then
-                ' Double.TryParse follows the current culture, so whether ',' reads as a decimal
-                ' mark depends on it.
-                If Double.TryParse(Mid(v, 2), cord) Then
+                ' A ',' decimal mark is read as a '.', and numbers are read the same in every
+                ' culture.
+                If Double.TryParse(Mid(v, 2).Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, cord) Then
                     Axes.SetAxis(4, cord, True)
                 Else
                     Console.WriteLine("Cannot parse '" & v & "'")
                     ok = False
                 End If
             ElseIf a = "B" Then
-                If Double.TryParse(Mid(v, 2), cord) Then
+                If Double.TryParse(Mid(v, 2).Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, cord) Then
                     Axes.SetAxis(5, cord, True)
                 Else
                     Console.WriteLine("Cannot parse '" & v & "'")
                     ok = False
                 End If
             ElseIf a = "C" Then
-                If Double.TryParse(Mid(v, 2), cord) Then
+                If Double.TryParse(Mid(v, 2).Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, cord) Then
                     Axes.SetAxis(6, cord, True)
                 Else
                     Console.WriteLine("Cannot parse '" & v & "'")
                     ok = False
                 End If
             ElseIf a = "X" Then
-                If Double.TryParse(Mid(v, 2), cord) Then
+                If Double.TryParse(Mid(v, 2).Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, cord) Then
                     Axes.SetAxis(1, cord, True)
                 Else
                     Console.WriteLine("Cannot parse '" & v & "'")
                     ok = False
                 End If
             ElseIf a = "Y" Then
-                If Double.TryParse(Mid(v, 2), cord) Then
+                If Double.TryParse(Mid(v, 2).Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, cord) Then
                     Axes.SetAxis(2, cord, True)
                 Else
                     Console.WriteLine("Cannot parse '" & v & "'")
                     ok = False
                 End If
             ElseIf a = "Z" Then
-                If Double.TryParse(Mid(v, 2), cord) Then
+                If Double.TryParse(Mid(v, 2).Replace(",", "."), NumberStyles.Float, CultureInfo.InvariantCulture, cord) Then
                     Axes.SetAxis(3, cord, True)
                 Else
                     Console.WriteLine("Cannot parse '" & v & "'")

@@ -83,7 +83,7 @@ Class MachineSettings
         End Get
     End Property
 
-    Public ReadOnly Property AxisStepsPerUnit(ByVal ptr As Integer) As Integer
+    Public ReadOnly Property AxisStepsPerUnit(ByVal ptr As Integer) As Double
         Get
             If ptr > 0 And ptr < 7 Then Return _AxisStepsPerUnit(ptr - 1)
         End Get

@@ -219,15 +219,16 @@ Friend Class Modals
         ' Separate args
         For i = 1 To UBound(v)
             pos = 0
-            ' The scan starts after the leading letter. The first non-digit marks where the
-            ' arguments begin, e.g. "G43H5" splits into "G43" and "H5".
+            ' The scan starts after the leading letter. The first character that is neither a
+            ' digit nor a decimal point marks where the arguments begin, e.g. "G43H5" splits into
+            ' "G43" and "H5", and "G61.1" stays whole.
             For j = 2 To v(i).Length
-                If Not IsNumeric(Mid(v(i), j, 1)) Then
+                If Not IsNumeric(Mid(v(i), j, 1)) AndAlso Mid(v(i), j, 1) <> "." Then
                     pos = j
                     Exit For
                 End If
             Next
-            ' A token made only of the letter and digits has no arguments.
+            ' A token made only of the letter, digits and decimal points has no arguments.
             If pos = 0 Then
                 arglist(i) = ""
             Else

@@ -144,11 +144,11 @@ Class ProbeSettings
         Else
             keySet = "Set_" & ProbeMode.ToString()
             ' Field order here sets the index each value is read from in Load.
-            RWS.Write(keySet, GageHeight.ToString & "," & _
-                              FineDistance.ToString & "," & _
-                              Retract.ToString & "," & _
-                              FastFeed.ToString & "," & _
-                              FineFeed.ToString & "," & _
+            RWS.Write(keySet, GageHeight.ToString(CultureInfo.InvariantCulture) & "," & _
+                              FineDistance.ToString(CultureInfo.InvariantCulture) & "," & _
+                              Retract.ToString(CultureInfo.InvariantCulture) & "," & _
+                              FastFeed.ToString(CultureInfo.InvariantCulture) & "," & _
+                              FineFeed.ToString(CultureInfo.InvariantCulture) & "," & _
                               ZeroProbedAxis.ToString & "," & _
                               ZeroOnAllOffsets.ToString & "," & _
                               SingleProbeMode.ToString & "," & _

@@ -59,7 +59,7 @@ Class ReadWriteSettings
     End Sub
 
     Public Sub TryParse(ByVal value As String, ByRef variable As Double, ByVal defvalue As Double)
-        If Not Double.TryParse(value, variable) Then variable = defvalue
+        If Not Double.TryParse(value, NumberStyles.Float, CultureInfo.InvariantCulture, variable) Then variable = defvalue
     End Sub
 
     Public Sub TryParse(ByVal value As String, ByRef variable As Integer, ByVal defvalue As Integer)

@@ -213,7 +213,7 @@ Partial Public Class UCCNCplugin
 			VersionString = Mid(Trim(UC.Getfield(True, _SoftwareVersion)), 19)
 			' A failed parse leaves Version at 0, which is below MinimumVersion and stops
 			' initialisation.
-			Double.TryParse(VersionString, Version)
+			Double.TryParse(VersionString, NumberStyles.Float, CultureInfo.InvariantCulture, Version)
 			DebugInfo("Running on UCCNC version " & Version.ToString())
 			If (Version < MinimumVersion) Then
 				DebugInfoStat("*** requires UCCNC " & MinimumVersion.ToString() & " or later")
@@ -662,7 +662,7 @@ Partial Public Class UCCNCplugin
 				i = 0
 				For ind = 1 To 6
 					ProbeRWS.TryParse(axname(PostInc(i)), AxisOffset, 0)
-					ProbeOffset.SetAxis(ind, AxisOffset, MobileAxes)
+					ProbeOffset.SetAxis(ind, AxisOffset, False)
 				Next
 			End If
 

@@ -19,17 +19,17 @@ Partial Public Class UCCNCplugin
 
       ' Each entry is a comma-separated list identified only by position, so adding, removing or
       ' reordering values changes the stored layout.
-      ProbeRWS.Write("Tool", ToolProbeMode.ToString & "," & AxisName(ToolAxis) & "," & ToolP.ToString)
-      ProbeRWS.Write("Simple", AxisName(SimpleAxis) & "," & SimpleP.ToString)
-      ProbeRWS.Write("Angle", AxisName(AnglePAxis) & "," & AngleP.ToString & "," & AxisName(AngleCAxis) & "," & AngleC.ToString)
-      ProbeRWS.Write("Pocket", AxisName(PocketAxis) & "," & PocketP.ToString)
-      ProbeRWS.Write("Outer", AxisName(OuterPAxis) & "," & OuterP.ToString & "," & AxisName(OuterCAxis) & "," & OuterC.ToString)
-      ProbeRWS.Write("InnerCorner", InnerCornerSelect.ToString & "," & AxisName(InnerCornerAxis1) & "," & InnerCornerP1.ToString & "," & AxisName(InnerCornerAxis2) & "," & InnerCornerP2.ToString)
-      ProbeRWS.Write("OuterCorner", OuterCornerSelect.ToString & "," & AxisName(OuterCornerAxis1) & "," & OuterCornerP1.ToString & "," & AxisName(OuterCornerAxis2) & "," & OuterCornerP2.ToString)
-      ProbeRWS.Write("RectInner", AxisName(RectInnerAxis1) & "," & RectInnerP1.ToString & "," & AxisName(RectInnerAxis2) & "," & RectInnerP2.ToString)
-      ProbeRWS.Write("CircleInner", AxisName(CircleInnerAxis1) & "," & CircleInnerP1.ToString & "," & AxisName(CircleInnerAxis2) & "," & CircleInnerP2.ToString)
-      ProbeRWS.Write("RectOuter", AxisName(RectOuterAxis1) & "," & RectOuterP1.ToString & "," & AxisName(RectOuterAxis2) & "," & RectOuterP2.ToString & "," & AxisName(RectOuterAxisC) & "," & RectOuterC.ToString)
-      ProbeRWS.Write("CircleOuter", AxisName(CircleOuterAxis1) & "," & CircleOuterP1.ToString & "," & AxisName(CircleOuterAxis2) & "," & CircleOuterP2.ToString & "," & AxisName(CircleOuterAxisC) & "," & CircleOuterC.ToString)
+      ProbeRWS.Write("Tool", ToolProbeMode.ToString & "," & AxisName(ToolAxis) & "," & ToolP.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("Simple", AxisName(SimpleAxis) & "," & SimpleP.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("Angle", AxisName(AnglePAxis) & "," & AngleP.ToString(CultureInfo.InvariantCulture) & "," & AxisName(AngleCAxis) & "," & AngleC.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("Pocket", AxisName(PocketAxis) & "," & PocketP.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("Outer", AxisName(OuterPAxis) & "," & OuterP.ToString(CultureInfo.InvariantCulture) & "," & AxisName(OuterCAxis) & "," & OuterC.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("InnerCorner", InnerCornerSelect.ToString & "," & AxisName(InnerCornerAxis1) & "," & InnerCornerP1.ToString(CultureInfo.InvariantCulture) & "," & AxisName(InnerCornerAxis2) & "," & InnerCornerP2.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("OuterCorner", OuterCornerSelect.ToString & "," & AxisName(OuterCornerAxis1) & "," & OuterCornerP1.ToString(CultureInfo.InvariantCulture) & "," & AxisName(OuterCornerAxis2) & "," & OuterCornerP2.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("RectInner", AxisName(RectInnerAxis1) & "," & RectInnerP1.ToString(CultureInfo.InvariantCulture) & "," & AxisName(RectInnerAxis2) & "," & RectInnerP2.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("CircleInner", AxisName(CircleInnerAxis1) & "," & CircleInnerP1.ToString(CultureInfo.InvariantCulture) & "," & AxisName(CircleInnerAxis2) & "," & CircleInnerP2.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("RectOuter", AxisName(RectOuterAxis1) & "," & RectOuterP1.ToString(CultureInfo.InvariantCulture) & "," & AxisName(RectOuterAxis2) & "," & RectOuterP2.ToString(CultureInfo.InvariantCulture) & "," & AxisName(RectOuterAxisC) & "," & RectOuterC.ToString(CultureInfo.InvariantCulture))
+      ProbeRWS.Write("CircleOuter", AxisName(CircleOuterAxis1) & "," & CircleOuterP1.ToString(CultureInfo.InvariantCulture) & "," & AxisName(CircleOuterAxis2) & "," & CircleOuterP2.ToString(CultureInfo.InvariantCulture) & "," & AxisName(CircleOuterAxisC) & "," & CircleOuterC.ToString(CultureInfo.InvariantCulture))
 
       ' All 12 settings sets are saved, not only the active one, so per-mode values survive even
       ' while SeparateSettingsPerMode is off.
@@ -51,7 +51,7 @@ Partial Public Class UCCNCplugin
       ProbeRWS.Write("LimitTraverseSpeed", LimitTraverseSpeed)
       ProbeRWS.Write("TraverseSpeedLimit", TraverseSpeedLimit)
 
-      ProbeRWS.Write("Blower", BlowMode.ToString & "," & BlowTime.ToString & "," & BlowType.ToString)
+      ProbeRWS.Write("Blower", BlowMode.ToString & "," & BlowTime.ToString(CultureInfo.InvariantCulture) & "," & BlowType.ToString)
       ProbeRWS.Write("BlowerPort", BlowPort)
       ProbeRWS.Write("BlowerPin", BlowPin)
       ProbeRWS.Write("BlowerActiveLow", BlowActiveLow)
@@ -64,25 +64,25 @@ Partial Public Class UCCNCplugin
       ' which makes 17 values.
       a = MobileProbeCoords.IsSaved.ToString & "," & MobileProbeCoords.Plane.ToString
       For i = 1 To 6
-        a &= "," & MobileProbeCoords.Move(i).ToString & "," & MobileProbeCoords.Axis(i).ToString()
+        a &= "," & MobileProbeCoords.Move(i).ToString & "," & MobileProbeCoords.Axis(i).ToString(CultureInfo.InvariantCulture)
       Next
-      a &= "," & MobileRefBase.ToString & "," & MobileWpReferenced.ToString & "," & MobileWpOffset.ToString
+      a &= "," & MobileRefBase.ToString(CultureInfo.InvariantCulture) & "," & MobileWpReferenced.ToString & "," & MobileWpOffset.ToString(CultureInfo.InvariantCulture)
       ' The mobile string is always built but only written when SaveMobileProbePos is on;
       ' otherwise the stored entry is left as it was.
       If SaveMobileProbePos Then ProbeRWS.Write("MobileProbePos", a)
 
       a = FixedProbeCoords.IsSaved.ToString & "," & FixedProbeCoords.Plane.ToString
       For i = 1 To 6
-        a &= "," & FixedProbeCoords.Move(i).ToString & "," & FixedProbeCoords.Axis(i).ToString()
+        a &= "," & FixedProbeCoords.Move(i).ToString & "," & FixedProbeCoords.Axis(i).ToString(CultureInfo.InvariantCulture)
       Next
-      a &= "," & FixedRefBase.ToString & "," & FixedWpReferenced.ToString & "," & FixedWpOffset.ToString
+      a &= "," & FixedRefBase.ToString(CultureInfo.InvariantCulture) & "," & FixedWpReferenced.ToString & "," & FixedWpOffset.ToString(CultureInfo.InvariantCulture)
       ' The fixed probe position is written every time, with the same 17-value layout as the
       ' mobile one.
       ProbeRWS.Write("FixedProbePos", a)
 
       a = ""
       For i = 1 To 6
-        a &= "," & ProbeOffset.Axis(i).ToString()
+        a &= "," & ProbeOffset.Axis(i).ToString(CultureInfo.InvariantCulture)
       Next
       ' Every value is prefixed with a comma, so Mid drops the first character; ",1,2,3,4,5,6"
       ' becomes "1,2,3,4,5,6".

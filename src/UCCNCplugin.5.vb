@@ -183,7 +183,7 @@ Partial Public Class UCCNCplugin
         Dim ThreadRunning As Boolean
 
         ' The previous running flag is kept and restored at the end, so a nested tool probe does
-        ' not clear the flag of the outer probe.
+        ' not clear the flag of the outer probe, nor unlock jog, GUI and keys while it runs.
         ThreadRunning = IsProbeRunning
         SetIsProbeRunning(True)
         DebugInfo("")
@@ -208,11 +208,11 @@ Partial Public Class UCCNCplugin
             DebugTry(ex.StackTrace)
             If _debug Then MsgBox(ex.Message & vbCrLf & ex.StackTrace)
         End Try
-        KeysEnabled = True
+        If Not ThreadRunning Then KeysEnabled = True
         If probeRadiusComp Then UC.Disableproberadius(False)
         If probeRadiusComp Then DebugInfo("ProbeRadiusComp -> ON")
-        UC.Disablejog(False)
-        UC.DisableGUI(False)
+        If Not ThreadRunning Then UC.Disablejog(False)
+        If Not ThreadRunning Then UC.DisableGUI(False)
 
         If safeProbeMode Then
             UC.Callbutton(_SafeProbeModeOnButton)

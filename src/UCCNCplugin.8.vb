@@ -476,7 +476,7 @@ Partial Public Class UCCNCplugin
 
         ga = Assembly.GetExecutingAssembly().GetName().Version
         sv = ga.Major.ToString & "." & ga.Minor.ToString("D2") & ga.Build.ToString("D2") & ga.Revision.ToString("D2")
-        If Double.TryParse(sv, res) Then
+        If Double.TryParse(sv, NumberStyles.Float, CultureInfo.InvariantCulture, res) Then
             Return res
         End If
         ' If the string does not parse, the version is reported as 0.0.

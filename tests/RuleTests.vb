@@ -68,6 +68,9 @@ Public Class RuleTests
         Assert.False(rig.UC.GetLED(306))
         Assert.Equal(True, rig.Msg("SetMPP:X10 S"))
         Assert.True(rig.UC.GetLED(306))
+        Assert.Equal(True, rig.Msg("SetTCP:S X1,5 Y2.5"))
+        rig.Msg("MoveToTCP")
+        Assert.Equal({1.5, 2.5}, {rig.UC.Getfielddouble(True, 871), rig.UC.Getfielddouble(True, 872)})
     End Sub
 
     <Fact>

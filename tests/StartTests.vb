@@ -49,6 +49,27 @@ Public Class StartTests
     End Sub
 
     <Fact>
+    Public Sub SettingsAreKeptWhereTheCultureWritesDecimalCommas()
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(False, New Rig(version:="1.2111").Msg("IsPluginEnabled"))
+            Dim rig As New Rig()
+            rig.Press(876)
+            rig.Mode(2, 1, 0)
+            rig.Type(2701, "2.5")
+            rig.Type(2706, "1.5")
+            rig.Press(885)
+            Assert.Equal(1.0, Double.Parse(rig.UC.Readkey("Probing", "Version", "")))
+            Dim restarted As New Rig(rig.Profile)
+            restarted.Press(802)
+            Assert.Equal({"2.5", "1.5"}, {restarted.Field(2701), restarted.Field(2706)})
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ModesChooseTheirAxisGroupsAndChoices()
         Dim rig As New Rig()
         rig.Press(806)

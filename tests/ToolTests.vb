@@ -41,7 +41,15 @@ Public Class ToolTests
         rig.Plugin.Loop_event()
         Assert.True(rig.UC.GetLED(312))
         Assert.Equal({2.0, 0, 0, 0, 0, 0}, rig.Msg("GetCurrentMobileToolOffset"))
-        rig.Probe()
+        ' Held at its first status line, after the move back: the nested tool probe left the GUI locked.
+        Dim locked As Boolean
+        SyncLock rig.UC.StatusMessages
+            rig.Press(821, 0)
+            rig.WaitFor(Function() rig.Code().EndsWith("M200 E4"))
+            locked = rig.UC.IsGUIdisabled()
+        End SyncLock
+        rig.WaitFor(Function() Not rig.UC.GetLED(310))
+        Assert.True(locked)
         Assert.Contains("Tool probed successfully.", rig.Status())
         Assert.Contains("G0 G53 X102.000000", rig.Code())
         Assert.Contains("M200 E1|", rig.Code())
