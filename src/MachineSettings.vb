@@ -101,23 +101,23 @@ Class MachineSettings
 
         UCP.DebugInfo("MachineSettings.Load")
 
-        _DisplayDecimals = UC.Getfieldint(True, 195)
-        _FloodMistEnabled = UC.Getcheckboxstate(True, 70)
-        _FloodM7OnDelay = UC.Getfielddouble(True, 187)
-        _MistM8OnDelay = UC.Getfielddouble(True, 188)
+        _DisplayDecimals = UC.Getfieldint(True, UCCNCplugin._DisplayDecimalsField)
+        _FloodMistEnabled = UC.Getcheckboxstate(True, UCCNCplugin._FloodMistEnabledCB)
+        _FloodM7OnDelay = UC.Getfielddouble(True, UCCNCplugin._FloodM7OnDelayField)
+        _MistM8OnDelay = UC.Getfielddouble(True, UCCNCplugin._MistM8OnDelayField)
 
         For optr = 0 To 5
             ' Per-axis fields follow a fixed stride: checkboxes 1, 10, 19 ... 46, and doubles 7,
             ' 22, 37 ... 82.
-            _AxisEnabled(optr) = UC.Getcheckboxstate(True, 1 + optr * 9)
-            _AxisHomeOffset(optr) = UC.Getfielddouble(True, 7 + optr * 15)
+            _AxisEnabled(optr) = UC.Getcheckboxstate(True, UCCNCplugin._AxisEnabledBase + optr * 9)
+            _AxisHomeOffset(optr) = UC.Getfielddouble(True, UCCNCplugin._AxisHomeOffsetBase + optr * 15)
             ' Cleared for every axis first so the reverse links set below start from zero.
             _SlaveAxis(optr) = 0
-            _HomeSequence(optr) = UCP.AxisFromName(UC.Getcomboboxselection(True, 4 + optr))
-            _AxisStepsPerUnit(optr) = UC.Getfielddouble(True, 8 + optr * 15)
+            _HomeSequence(optr) = UCP.AxisFromName(UC.Getcomboboxselection(True, UCCNCplugin._HomeSequenceBase + optr))
+            _AxisStepsPerUnit(optr) = UC.Getfielddouble(True, UCCNCplugin._AxisStepsPerUnitBase + optr * 15)
         Next
         For optr = 0 To 2
-            _SlaveAxis(optr) = UCP.AxisFromName(UC.Getcomboboxselection(True, 1 + optr))
+            _SlaveAxis(optr) = UCP.AxisFromName(UC.Getcomboboxselection(True, UCCNCplugin._SlaveAxisBase + optr))
             ' A nonzero axis number means a slave is set; the master's number is then stored in
             ' the slave's entry.
             If _SlaveAxis(optr) Then

@@ -14,7 +14,7 @@ Friend Class Modals
     End Sub
     ' Set active modals from field 877
     Public Sub Parse()
-        ActiveModal = UC.Getfield(AS3, 877)
+        ActiveModal = UC.Getfield(AS3, UCCNCplugin._ActiveModalsField)
         ParseInternal()
     End Sub
     ' Set active modals from modal string

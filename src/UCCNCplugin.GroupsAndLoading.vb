@@ -346,7 +346,7 @@ Partial Public Class UCCNCplugin
 	Private Sub SetParametersToDefault()
 		ProbeMode = PMode.SimpleProbe
 
-		ToolProbeMode = Adv.UseTLS
+		ToolProbeMode = TPMode.Touch
 		ToolAxis = Axis.aNone
 		ToolP = 0
 
@@ -486,7 +486,7 @@ Partial Public Class UCCNCplugin
 			'short version: ToolProbeMode, ToolAxis, ToolP
 			If ProbeRWS.Read(axname, "Tool", 3) Then
 				i = 0
-				ProbeRWS.TryParse(axname(PostInc(i)), ToolProbeMode, Adv.UseTLS)
+				ProbeRWS.TryParse(axname(PostInc(i)), ToolProbeMode, TPMode.Touch)
 				ToolAxis = AxisFromName(axname(PostInc(i)))
 				ProbeRWS.TryParse(axname(PostInc(i)), ToolP, 0)
 			End If

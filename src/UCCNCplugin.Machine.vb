@@ -778,9 +778,8 @@ Partial Public Class UCCNCplugin
             ' The tool length offset is the probed value relative to the reference tool, e.g. 95.5
             ' probed against a reference of 100 gives -4.5.
             newTLO = LastProbeMachCorr - ReferenceProbeMach
-            ' Tools 1 to 20 use field _DisplayDecimalsField + tool, and higher tools use 900 +
-            ' tool.
-            idx = IIf(LastTool < 21, _DisplayDecimalsField, 900) + LastTool
+            ' Tools 1 to 20 use field 195 + tool, and higher tools use 900 + tool.
+            idx = IIf(LastTool < 21, 195, 900) + LastTool
             msg = "Save last probe result as T" & LastTool.ToString & " offset?[nl](Change " & UC.Getfielddouble(True, idx).ToString("F6") & " to " & newTLO.ToString("F6") & "?)"
             If ShowDialog(msg, "Probing", MessageBoxButtons.YesNo, "*") = DialogResult.Yes Then
                 UC.Setfield(True, newTLO, idx)

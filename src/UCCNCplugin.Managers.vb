@@ -294,7 +294,7 @@ Partial Public Class UCCNCplugin
 
     Try
       Dim goprobetab As Boolean
-      goprobetab = UC.GetLED(187)
+      goprobetab = UC.GetLED(TabLEDBase)
       If Paused And Not goprobetab Then
         ' If paused and not jumping to Probe tab, set goprobetab accordingly
         Select Case ScreensetName.ToUpper
@@ -318,7 +318,7 @@ Partial Public Class UCCNCplugin
             Case "DEFAULTSCREENSET", "DEFAULTSCREENSETW"   ' UCCNC 1.0112 and earier
               Select Case ProbeMode
                 Case 1, 2, 3
-                  If Not UC.GetLED(_MistM8OnDelayField) Then UC.selectlayer(True, 27) ' Axis1ButtonGroup
+                  If Not UC.GetLED(188) Then UC.selectlayer(True, 27) ' Axis1ButtonGroup
                 Case 4, 5, 6, 7
                   If Not UC.GetLED(189) Then UC.selectlayer(True, 28) ' OuterCornerButtonGroup
                 Case 8, 9, 10, 11
@@ -327,7 +327,7 @@ Partial Public Class UCCNCplugin
             Case "DEFAULT2019", "DEFAULT2019W"
               Select Case ProbeMode
                 Case 1, 2, 3, 4, 5
-                  If Not UC.GetLED(_MistM8OnDelayField) Then UC.selectlayer(True, 27) ' Axis1ButtonGroup
+                  If Not UC.GetLED(188) Then UC.selectlayer(True, 27) ' Axis1ButtonGroup
                 Case 6, 7, 8, 9, 10, 11
                   If Not UC.GetLED(189) Then UC.selectlayer(True, 28) ' OuterCornerButtonGroup
               End Select
@@ -578,7 +578,7 @@ Partial Public Class UCCNCplugin
 
     ' Plane 0 gives 3 and plane 2 gives 1, following the same Z, Y, X order as the label.
     ToolAxis = 3 - plane
-    If ProbeMode = 1 Then SetSelected("Axis1", ToolAxis)
+    If ProbeMode = PMode.ToolProbe Then SetSelected("Axis1", ToolAxis)
   End Sub
 
 #End Region
@@ -588,7 +588,7 @@ Partial Public Class UCCNCplugin
   Private Sub ManageButtons(ByVal Buttonnumber As Integer, ByVal OnScreen As Boolean)
 
     ' Debug info for buttons that are mapped
-    If Buttonnumber >= 800 And Buttonnumber <= LastBtn Then
+    If Buttonnumber >= BtnBase And Buttonnumber <= LastBtn Then
       Dim nm$ = "?" + Buttonnumber.ToString
       For i As Integer = 0 To ButtonNames.Count - 1
         If ButtonNames.Item(i).functioncode = Buttonnumber Then
@@ -777,7 +777,7 @@ Partial Public Class UCCNCplugin
 
   Private Sub FixtureChangedEvent(ByVal fixturenumber As Integer)
     DebugInfo("Fixture changed to G" & fixturenumber.ToString)
-    FixtureNo = fixturenumber - _CyclestartLED + 1
+    FixtureNo = fixturenumber - 54 + 1
     Results.Update()
   End Sub
 

@@ -48,7 +48,6 @@ Partial Public Class UCCNCplugin
 
     Friend Enum Adv
         SelGL0 = 0      ' no corner selected
-        UseTLS = 1      ' default tool probe mode: touch
     End Enum
 
     Friend Enum Axis

@@ -47,7 +47,7 @@ Partial Public Class UCCNCplugin
         Select Case Buttonnumber
 
             Case SetAsMobileProbePosBtn
-                If ProbeMode = 1 And ToolProbeMode = 2 Then
+                If ProbeMode = PMode.ToolProbe And ToolProbeMode = TPMode.Mobile Then
                     If IsResetActive() Then Return
 
                     UC.Switchbutton(True, True, SetAsMobileProbePosBtn)
@@ -56,7 +56,7 @@ Partial Public Class UCCNCplugin
                 End If
 
             Case SetAsFixedProbePosBtn
-                If ProbeMode = 1 And ToolProbeMode = 3 Then
+                If ProbeMode = PMode.ToolProbe And ToolProbeMode = TPMode.Fixed Then
                     If IsResetActive() Then Return
 
                     UC.Switchbutton(True, True, SetAsFixedProbePosBtn)
@@ -65,8 +65,8 @@ Partial Public Class UCCNCplugin
                 End If
 
             Case GotoProbePosBtn
-                If ProbeMode = 1 Then
-                    If ToolProbeMode = 2 Then ' Mobile probe mode selected
+                If ProbeMode = PMode.ToolProbe Then
+                    If ToolProbeMode = TPMode.Mobile Then ' Mobile probe mode selected
                         If IsResetActive() Then Return
                         If Not CheckAllReferenced() Then Return
                         If MobileProbeCoords.IsSaved Then
@@ -75,7 +75,7 @@ Partial Public Class UCCNCplugin
                             DebugInfoStat("Mobile probe position is not set!")
                         End If
 
-                    ElseIf ToolProbeMode = 3 Then ' Fixed probe mode selected
+                    ElseIf ToolProbeMode = TPMode.Fixed Then ' Fixed probe mode selected
                         If IsResetActive() Then Return
                         If Not CheckAllReferenced() Then Return
                         If FixedProbeCoords.IsSaved Then
@@ -90,14 +90,14 @@ Partial Public Class UCCNCplugin
                 End If
 
             Case RefCurrentAsWpBtn
-                If ProbeMode = 1 Then
+                If ProbeMode = PMode.ToolProbe Then
                     UC.Switchbutton(True, True, RefCurrentAsWpBtn)
                     ReferenceAsWorkpiece(True)
                     UC.Switchbutton(True, False, RefCurrentAsWpBtn)
                 End If
 
             Case RefProbeAsWpBtn
-                If ProbeMode = 1 Then
+                If ProbeMode = PMode.ToolProbe Then
                     UC.Switchbutton(True, True, RefProbeAsWpBtn)
                     ReferenceAsWorkpiece(False)
                     UC.Switchbutton(True, False, RefProbeAsWpBtn)
@@ -206,7 +206,7 @@ Partial Public Class UCCNCplugin
         DebugInfo("Start from " & CurrentPos.ToString())
 
         DebugInfo("Reference " & IIf(current = True, "current", "probe"))
-        If ToolProbeMode = 2 Then 'Mobile probe mode selected
+        If ToolProbeMode = TPMode.Mobile Then 'Mobile probe mode selected
             If IsResetActive() Then Return
             If Not CheckAllReferenced() Then Return
             If Not MobileProbeCoords.IsSaved Then
@@ -285,7 +285,7 @@ Partial Public Class UCCNCplugin
             If ZeroProbedAxis Then ZeroAxis(3 - WorkAxis, CurrentWpMachPos)
             ShowMobileProbePos()
             DebugInfo("MobileWpOffset=" & MobileWpOffset.ToString("F6"))
-        ElseIf ToolProbeMode = 3 Then 'Fixed probe mode selected
+        ElseIf ToolProbeMode = TPMode.Fixed Then 'Fixed probe mode selected
             If IsResetActive() Then Return
             If Not CheckAllReferenced() Then Return
             If Not FixedProbeCoords.IsSaved Then

@@ -335,13 +335,13 @@ Partial Public Class UCCNCplugin
       Case "OUTERCORNER"
         OuterCornerSelect = keygroup.Selected
       Case "BLOWMODE"
-        ' Choice 4 is only accepted when UC.IsValidPortPin passes for the current BlowPort and
-        ' BlowPin values. Those are the values last read from the fields, not any text typed
-        ' since.
-        If keygroup.Selected = 4 Then
+        ' The output choice is only accepted when UC.IsValidPortPin passes for the current
+        ' BlowPort and BlowPin values. Those are the values last read from the fields, not any
+        ' text typed since.
+        If keygroup.Selected = BlowModes.BlowWithOutput Then
           If UC.IsValidPortPin(BlowPort, BlowPin, True) Then
             BlowMode = keygroup.Selected
-            ' When choice 4 is accepted, SetBlowerOutput is called with False.
+            ' When it is accepted, SetBlowerOutput is called with False.
             SetBlowerOutput(False)
           Else
             ' On a failed check the key group returns to its previous choice and BlowMode keeps

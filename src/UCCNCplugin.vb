@@ -426,7 +426,7 @@ Partial Public Class UCCNCplugin
 
 	Private ProbeRWS As ReadWriteSettings
 	''' <summary>
-	''' Holds indices 0 to 11, one more than the highest ProbeMode of 10.
+	''' Holds indices 0 to 11, one per PMode value.
 	''' </summary>
 	Private PSet(11) As ProbeSettings
 	Private Results As ProbeResults
@@ -434,56 +434,56 @@ Partial Public Class UCCNCplugin
 
 	Private ScreensetName As String = ""
 	Private ProbeMode As Integer = 0            ' Selected menu
-	' Tool probe mode (ProbeMode = 0)
+	' Tool probe mode (ProbeMode = 1)
 	Private ToolP As Double = 0.0
 	Private ToolAxis As Integer = 0
 	Private ToolProbeMode As Integer = 0
-	' Simple block mode (ProbeMode = 1)
+	' Simple block mode (ProbeMode = 2)
 	Private SimpleP As Double = 0.0
 	Private SimpleAxis As Integer = 0
-	' Angle on the block 1 (ProbeMode = 2)
+	' Angle on the block 1 (ProbeMode = 3)
 	Private AngleP As Double = 0.0
 	Private AnglePAxis As Integer = 0
 	Private AngleC As Double = 0.0
 	Private AngleCAxis As Integer = 0
-	' Pocket block mode (ProbeMode = 3)
+	' Pocket block mode (ProbeMode = 4)
 	Private PocketP As Double = 0.0
 	Private PocketAxis As Integer = 0
-	' Outer block mode (ProbeMode = 4)
+	' Outer block mode (ProbeMode = 5)
 	Private OuterP As Double = 0.0
 	Private OuterPAxis As Integer = 0
 	Private OuterC As Double = 0.0
 	Private OuterCAxis As Integer = 0
-	' Inner corner mode (ProbeMode = 5)
+	' Inner corner mode (ProbeMode = 6)
 	Private InnerCornerP1 As Double = 0.0
 	Private InnerCornerAxis1 As Integer = 0
 	Private InnerCornerP2 As Double = 0.0
 	Private InnerCornerAxis2 As Integer = 0
 	Private InnerCornerSelect As Integer = 0
-	' Outer corner mode (ProbeMode = 6)
+	' Outer corner mode (ProbeMode = 7)
 	Private OuterCornerP1 As Double = 0.0
 	Private OuterCornerAxis1 As Integer = 0
 	Private OuterCornerP2 As Double = 0.0
 	Private OuterCornerAxis2 As Integer = 0
 	Private OuterCornerSelect As Integer = 0
-	' Inner rectangle mode (ProbeMode = 7)
+	' Inner rectangle mode (ProbeMode = 8)
 	Private RectInnerP1 As Double = 0.0
 	Private RectInnerAxis1 As Integer = 0
 	Private RectInnerP2 As Double = 0.0
 	Private RectInnerAxis2 As Integer = 0
-	' Inner circle mode (ProbeMode = 8)
+	' Inner circle mode (ProbeMode = 9)
 	Private CircleInnerP1 As Double = 0.0
 	Private CircleInnerAxis1 As Integer = 0
 	Private CircleInnerP2 As Double = 0.0
 	Private CircleInnerAxis2 As Integer = 0
-	' Outer rectangle mode (ProbeMode = 9)
+	' Outer rectangle mode (ProbeMode = 10)
 	Private RectOuterP1 As Double = 0.0
 	Private RectOuterAxis1 As Integer = 0
 	Private RectOuterP2 As Double = 0.0
 	Private RectOuterAxis2 As Integer = 0
 	Private RectOuterC As Double = 0.0
 	Private RectOuterAxisC As Integer = 0
-	' Outer circle mode (ProbeMode = 10)
+	' Outer circle mode (ProbeMode = 11)
 	Private CircleOuterP1 As Double = 0.0
 	Private CircleOuterAxis1 As Integer = 0
 	Private CircleOuterP2 As Double = 0.0
