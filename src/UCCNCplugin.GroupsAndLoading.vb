@@ -198,7 +198,6 @@ Partial Public Class UCCNCplugin
 	Private Sub InitAndLoad()
 		Dim VersionString As String
 		Dim Version As Double
-		Dim ex As Exception
 
 		' Halts the background loop and waits in 10 ms steps until it reports idle, so settings
 		' are not rebuilt while it runs.
@@ -228,7 +227,7 @@ Partial Public Class UCCNCplugin
 			IsResetAndStopEvent = (Version >= 1.2115)
 			DebugInfo("Reset and Stop events " + IIf(IsResetAndStopEvent, "exist", "emulated"))
 
-		Catch ex
+		Catch ex As Exception
 			DebugTry(ex.Message)
 			DebugTry(ex.StackTrace)
 			MsgBox("Probe (InitAndLoad): " & ex.Message)

@@ -545,12 +545,8 @@ Partial Public Class UCCNCplugin
                                     (IsToolProbe Or _
                                        BlowType = BlowTypes.AllProbes)
         Dim Result As Boolean = True
-        Dim PrMode As PMode = ProbeMode
-        Dim BMode As BlowModes = BlowMode
-        Dim BType As BlowTypes = BlowType
         If DoBlow Then
             Dim TimeLeft As Double
-            Dim FloodMistEnabled = MSettings.FloodMistEnabled
             Dim M7OnDelay = MSettings.FloodM7OnDelay
             Dim M8OnDelay = MSettings.MistM8OnDelay
 

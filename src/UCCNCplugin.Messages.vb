@@ -66,25 +66,17 @@ Partial Public Class UCCNCplugin
     Private Function PluginMessage(ByVal msg As String)
         Dim bRes As Boolean
         Dim _ipos1 As Integer
-        Dim _data As String()
-        Dim _fname As String
-        Dim _fparam As String
 
         Dim _p1 As String
         Dim _p2 As String
 
         Dim _ispar As Boolean
-        Dim _ichf As Integer
-        Dim _info As String
 
         Try
-            _info = msg
-
             ' Only the first colon separates the command name from its argument, so later colons
             ' stay in the argument. Both parts are upper-cased and trimmed, so "SetAuxMacro:
             ' myMacro" stores "MYMACRO".
-            _ipos1 = InStr(_info, ":")
-            _ichf = -1
+            _ipos1 = InStr(msg, ":")
 
             bRes = False
 
@@ -93,11 +85,10 @@ Partial Public Class UCCNCplugin
 
             _ispar = _ipos1 > 0
             If _ispar Then
-                _p1 = Left(_info, _ipos1 - 1).ToUpper.Trim
-                _p2 = Mid(_info, _ipos1 + 1).ToUpper.Trim
-                _data = _p2.Split(",")
+                _p1 = Left(msg, _ipos1 - 1).ToUpper.Trim
+                _p2 = Mid(msg, _ipos1 + 1).ToUpper.Trim
             Else
-                _p1 = _info.ToUpper.Trim
+                _p1 = msg.ToUpper.Trim
             End If
 
             ' Unknown names, and on/off commands with any other argument, leave the Select and
@@ -481,7 +472,7 @@ Partial Public Class UCCNCplugin
         ' If the string does not parse, the version is reported as 0.0.
         Return 0.0
     End Function
-    Private Function GetVerStr()
+    Private Function GetVerStr() As String
         Return GetVer.ToString("F6")
     End Function
 

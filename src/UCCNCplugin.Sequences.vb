@@ -2,7 +2,7 @@ Imports Plugininterface
 
 Partial Public Class UCCNCplugin
 
-    Private Function GotoMobileProbePosition() As Object
+    Private Function GotoMobileProbePosition() As Boolean
         ' clear button and take it up!
         UC.Switchbutton(True, True, GotoProbePosBtn)
 
