@@ -194,7 +194,7 @@ Friend Class Modals
     End Property
     ' Parse saved
     Private Sub ParseInternal()
-        Dim tln1 As String
+        Dim code As String
         ' An empty string gives a single empty token, so no group is set and MotionMode is "".
         Dim v() As String = ActiveModal.Split("|"c)
         ' Index 0 is never filled, because the loops start at 1.
@@ -240,17 +240,17 @@ Friend Class Modals
         _Motion = v(0)
         For i = 1 To UBound(v)
             ' Upper-cased so lowercase codes still match the cases below.
-            tln1 = v(i).ToUpper
-            Select Case tln1
+            code = v(i).ToUpper
+            Select Case code
                 Case "G17", "G18", "G19"
                     ' G17 G18 G19. Setting:
-                    _Plane = tln1
+                    _Plane = code
                 Case "G40", "G41", "G42"
                     ' G40 G41 G42. Setting:
-                    _CRComp = tln1
+                    _CRComp = code
                 Case "G49", "G43", "G44"
                     ' G49 G43 G44. Setting:
-                    _TLOffset = tln1
+                    _TLOffset = code
                     If _TLOffset = "G49" Then
                         _TLOToolNum = 0
                     Else
@@ -260,16 +260,16 @@ Friend Class Modals
                     End If
                 Case "G50", "G51"
                     ' G50 G51. Setting:
-                    _Scale = tln1
+                    _Scale = code
                 Case "G54", "G55", "G56", "G57", "G58", "G59"
                     ' G54 G55 G56 G57 G58 G59. Setting:
-                    _Fixture = tln1
+                    _Fixture = code
                 Case "G61", "G61.1", "G64"
                     ' G61 G61.1 G64. Setting:
-                    _PathCtrl = tln1
+                    _PathCtrl = code
                 Case "G68", "G69"
                     ' G68 G69. Setting:
-                    _Rotate = tln1
+                    _Rotate = code
                     If _Rotate = "G68" Then ' Get rotation args
                         ' The rotation values come from the controller, not from the token text.
                         UC.GetRotate(a, b, c)
@@ -277,23 +277,23 @@ Friend Class Modals
                     End If
                 Case "G90", "G91"
                     ' G90 G91. Setting:
-                    _DistMode = tln1
+                    _DistMode = code
                 Case "G93", "G94", "G95"
                     ' G93 G94 G95. Setting:
-                    _FeedMode = tln1
+                    _FeedMode = code
                 Case "G98", "G99"
                     ' G98 G99. Setting:
-                    _RetMode = tln1
+                    _RetMode = code
                 Case "G7", "G8"
                     ' G7 G8. Setting:
-                    _XMode = tln1
+                    _XMode = code
                 Case "G96", "G97"
                     ' G96 G97. Setting:
-                    _SpindleMode = tln1
+                    _SpindleMode = code
                 Case Else
                     ' Unknown codes are only logged. If a group appears twice, the later token
                     ' wins.
-                    UCP.DebugInfo("Invalid modal: " & tln1)
+                    UCP.DebugInfo("Invalid modal: " & code)
             End Select
         Next
     End Sub

@@ -477,7 +477,7 @@ Partial Public Class UCCNCplugin
 		Dim axname() As String = {}
 		Dim i As Integer = 0
 		Dim ind As Integer
-		Dim MobileAxes As Boolean
+		Dim MoveAxis As Boolean
 
 		Try
 			ProbeRWS.Read("Mode", ProbeMode, PMode.SimpleProbe)
@@ -626,9 +626,9 @@ Partial Public Class UCCNCplugin
 				If MobileProbeCoords.IsSaved Then
 					ProbeRWS.TryParse(axname(PostInc(i)), MobileProbeCoords.Plane, 0)
 					For AxisNr As Integer = 1 To 6
-						ProbeRWS.TryParse(axname(PostInc(i)), MobileAxes, False)
+						ProbeRWS.TryParse(axname(PostInc(i)), MoveAxis, False)
 						ProbeRWS.TryParse(axname(PostInc(i)), AxisOffset, 0)
-						MobileProbeCoords.SetAxis(AxisNr, AxisOffset, MobileAxes)
+						MobileProbeCoords.SetAxis(AxisNr, AxisOffset, MoveAxis)
 					Next
 					ProbeRWS.TryParse(axname(PostInc(i)), MobileRefBase, 0)
 					ProbeRWS.TryParse(axname(PostInc(i)), MobileWpReferenced, False)
@@ -646,9 +646,9 @@ Partial Public Class UCCNCplugin
 				If FixedProbeCoords.IsSaved = True Then
 					ProbeRWS.TryParse(axname(PostInc(i)), FixedProbeCoords.Plane, 0)
 					For AxisNr As Integer = 1 To 6
-						ProbeRWS.TryParse(axname(PostInc(i)), MobileAxes, False)
+						ProbeRWS.TryParse(axname(PostInc(i)), MoveAxis, False)
 						ProbeRWS.TryParse(axname(PostInc(i)), AxisOffset, 0)
-						FixedProbeCoords.SetAxis(AxisNr, AxisOffset, MobileAxes)
+						FixedProbeCoords.SetAxis(AxisNr, AxisOffset, MoveAxis)
 					Next
 					ProbeRWS.TryParse(axname(PostInc(i)), FixedRefBase, 0)
 					ProbeRWS.TryParse(axname(PostInc(i)), FixedWpReferenced, False)

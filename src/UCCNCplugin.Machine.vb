@@ -12,39 +12,39 @@ Partial Public Class UCCNCplugin
 
         ' Move to touch probe
         Dim Axis As Integer
-        Dim Feed, Result As Double
+        Dim Distance, Result As Double
         Dim Corr, FineTraverse As Double
         Dim sAxis As String
         Dim IsPositive As Boolean
         Dim CodeList As List(Of String)
-        Dim X, Z As Double
+        Dim Target, Start As Double
         If AxisNo = 1 Then
             Axis = pAxis1
-            Feed = pAxis1P
+            Distance = pAxis1P
             ' Corr adds the gage height and the probe radius, e.g. gage 10 and diameter 4 give 12.
             ' The sign follows the probing direction, so moving negative gives -12.
             Corr = IIf(Axis1CountGage, pGageHeight, 0) + _
                     IIf(Axis1CountDia, pProbeDiameter / 2, 0)
         Else
             Axis = pAxis2
-            Feed = pAxis2P
+            Distance = pAxis2P
             Corr = IIf(Axis2CountGage, pGageHeight, 0) + _
                     IIf(Axis2CountDia, pProbeDiameter / 2, 0)
         End If
-        If Not MovePositive Then Feed = -Feed
-        IsPositive = Feed >= 0
+        If Not MovePositive Then Distance = -Distance
+        IsPositive = Distance >= 0
         If Not IsPositive Then Corr = -Corr
 
         sAxis = AxisName(Axis)
-        Z = GetWorkCoord(Axis)
-        X = 0
+        Start = GetWorkCoord(Axis)
+        Target = 0
         Result = 0
         FineTraverse = 0
         CodeList = New List(Of String)
 
         ' Target is the start work coordinate plus the signed probe distance; G31 stops earlier if
         ' the probe triggers.
-        X = Z + Feed
+        Target = Start + Distance
         LastProbeAxis = Axis
         LastProbeSuccess = False
         If Not CheckPause() Then
@@ -60,12 +60,12 @@ Partial Public Class UCCNCplugin
             DebugInfo("---- Probe stopped! ----")
             Return False
         End If
-        DebugInfo("StartWork: " & sAxis & ": " & Z.ToString("F6"))
+        DebugInfo("StartWork: " & sAxis & ": " & Start.ToString("F6"))
         CodeList.Clear()
         If UC.GetLED(_SafeProbeModeLED) Then
             CodeList.Add("M214")
         End If
-        CodeList.Add("G31 " & sAxis & X.ToString("F6") & " F" & pFastFeed.ToString("F4"))
+        CodeList.Add("G31 " & sAxis & Target.ToString("F6") & " F" & pFastFeed.ToString("F4"))
         If _doG31post Then CodeList.Add(_G31post)
         If Not CodeListSync(CodeList) Then Return False
 
@@ -82,15 +82,15 @@ Partial Public Class UCCNCplugin
         LastProbeMachCorr = GetMachFromProbe(Axis) + Corr
         Results.SetAxisMach(AxisNo, ProbeNo, LastProbeMachCorr)
         DebugInfo(sAxis & " fast probe: " & Result.ToString("F6") & " corr: " & Corr.ToString("F6")) 'DEBUG
-        ' Back off pFineDistance from the trigger point, but never past the start position Z.
-        ' Example moving positive from Z 0 with fine distance 2: a trigger at 5 backs off to 3,
+        ' Back off pFineDistance from the trigger point, but never past the start position.
+        ' Example moving positive from Start 0 with fine distance 2: a trigger at 5 backs off to 3,
         ' and a trigger at 1 would give -1 and is clamped to 0.
         If IsPositive Then
             FineTraverse = Result - pFineDistance
-            If FineTraverse < Z Then FineTraverse = Z
+            If FineTraverse < Start Then FineTraverse = Start
         Else
             FineTraverse = Result + pFineDistance
-            If FineTraverse > Z Then FineTraverse = Z
+            If FineTraverse > Start Then FineTraverse = Start
         End If
         If Not CodeSync(G00str(Axis, FineTraverse)) Then Return False
         Return True
@@ -99,36 +99,36 @@ Partial Public Class UCCNCplugin
     Private Function ManualProbe(ByVal AxisNo As Integer, ByVal ProbeNo As Integer, ByVal MovePositive As Boolean) As Boolean
         ' Pause before probing
         Dim Axis As Integer
-        Dim Feed, Result As Double
+        Dim Distance, Result As Double
         Dim Corr, FineTraverse As Double
         Dim sAxis As String
         Dim IsPositive As Boolean
         Dim CodeList As List(Of String)
         Dim msg As String
-        Dim X, Z As Double
+        Dim Target, Start As Double
         If AxisNo = 1 Then
             Axis = pAxis1
-            Feed = pAxis1P
+            Distance = pAxis1P
             Corr = IIf(Axis1CountGage, pGageHeight, 0) + _
                     IIf(Axis1CountDia, pProbeDiameter / 2, 0)
         Else
             Axis = pAxis2
-            Feed = pAxis2P
+            Distance = pAxis2P
             Corr = IIf(Axis2CountGage, pGageHeight, 0) + _
                     IIf(Axis2CountDia, pProbeDiameter / 2, 0)
         End If
-        If Not MovePositive Then Feed = -Feed
-        IsPositive = Feed >= 0
+        If Not MovePositive Then Distance = -Distance
+        IsPositive = Distance >= 0
         If Not IsPositive Then Corr = -Corr
 
         sAxis = AxisName(Axis)
-        Z = GetWorkCoord(Axis)
-        X = 0
+        Start = GetWorkCoord(Axis)
+        Target = 0
         Result = 0
         FineTraverse = 0
         CodeList = New List(Of String)
 
-        X = Z + Feed
+        Target = Start + Distance
         LastProbeAxis = Axis
         LastProbeSuccess = False
         If Not CheckPause() Then
@@ -172,10 +172,10 @@ Partial Public Class UCCNCplugin
 
         If IsPositive Then
             FineTraverse = Result - pFineDistance
-            If FineTraverse < Z Then FineTraverse = Z
+            If FineTraverse < Start Then FineTraverse = Start
         Else
             FineTraverse = Result + pFineDistance
-            If FineTraverse > Z Then FineTraverse = Z
+            If FineTraverse > Start Then FineTraverse = Start
         End If
         If Not CodeSync(G00str(Axis, FineTraverse)) Then Return False
         Return True
@@ -445,8 +445,8 @@ Partial Public Class UCCNCplugin
                 Cmd.Add("M214")
             End If
         End With
-        SMTresult = CodeListSync(Cmd)
-        If SMTresult Then
+        SafeMoveToResult = CodeListSync(Cmd)
+        If SafeMoveToResult Then
             mt.SaveCurrentMach()
             mt.Plane = moveto.Plane
             moveto.IsSaved = True
@@ -460,10 +460,10 @@ Partial Public Class UCCNCplugin
                     stol.SetAxis(Axis, 0, True)
                 End If
             Next
-            SMTresult = mt.EqualsTo(moveto, stol)
-            If Not SMTresult Then DebugInfoStat("Could not move to new position")
+            SafeMoveToResult = mt.EqualsTo(moveto, stol)
+            If Not SafeMoveToResult Then DebugInfoStat("Could not move to new position")
         End If
-        Return SMTresult
+        Return SafeMoveToResult
     End Function
 
 #Region "GCode"

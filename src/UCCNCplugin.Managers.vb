@@ -101,16 +101,16 @@ Partial Public Class UCCNCplugin
   Private Sub AppendToInternalLog(ByVal str As String)
 
     Dim t As String = Date.Now.ToString("yyyyMMddHHmmssfffffff ")
-    If t = atilLastDTStr Then
-      atilCnt += 1
+    If t = InternalLogLastStamp Then
+      InternalLogSameStampCount += 1
     Else
-      atilCnt = 0
+      InternalLogSameStampCount = 0
     End If
     ' The counter tells apart entries sharing one timestamp and restarts at 00 when the timestamp
     ' changes. Three entries in the same tick get 00, 01 and 02. Past FF the field grows to three
     ' hex digits.
-    _internal_log.Add(t & atilCnt.ToString("X2") & " " & str)
-    atilLastDTStr = t
+    _internal_log.Add(t & InternalLogSameStampCount.ToString("X2") & " " & str)
+    InternalLogLastStamp = t
 
   End Sub
 
@@ -346,10 +346,10 @@ Partial Public Class UCCNCplugin
 
     Dim probing As Boolean
     probing = UC.GetLED(_ProbingLED)
-    Dim OneState As Boolean
-    OneState = UC.GetLED(_MachineCoordsLED)
-    If OneState <> LastMachLED Then
-      LastMachLED = OneState
+    Dim MachLED As Boolean
+    MachLED = UC.GetLED(_MachineCoordsLED)
+    If MachLED <> LastMachLED Then
+      LastMachLED = MachLED
       Results.Update()
     End If
 
@@ -436,18 +436,18 @@ Partial Public Class UCCNCplugin
     If LastTool <> tn Then ToolChanged(tn)
 
     Dim x#, dt#
-    Dim diachanged As Boolean = False
+    Dim safechanged As Boolean = False
     ' Safe coords can be changed by the user via a field !APPL
-    If UC.Getfielddouble(True, SafeZFld) <> pSafeZ Then pSafeZ = UC.Getfielddouble(True, SafeZFld) : diachanged = True
-    If UC.Getfielddouble(True, SafeYFld) <> pSafeY Then pSafeY = UC.Getfielddouble(True, SafeYFld) : diachanged = True
-    If UC.Getfielddouble(True, SafeXFld) <> pSafeX Then pSafeX = UC.Getfielddouble(True, SafeXFld) : diachanged = True
+    If UC.Getfielddouble(True, SafeZFld) <> pSafeZ Then pSafeZ = UC.Getfielddouble(True, SafeZFld) : safechanged = True
+    If UC.Getfielddouble(True, SafeYFld) <> pSafeY Then pSafeY = UC.Getfielddouble(True, SafeYFld) : safechanged = True
+    If UC.Getfielddouble(True, SafeXFld) <> pSafeX Then pSafeX = UC.Getfielddouble(True, SafeXFld) : safechanged = True
     ' Recomputes the combined safe value for the current plane after a safe X, Y or Z edit.
-    If diachanged Then ShowPlaneData(LastModals.Plane) : DebugInfo("FieldChanged: 'SafeX, SafeY, SafeZ'")
+    If safechanged Then ShowPlaneData(LastModals.Plane) : DebugInfo("FieldChanged: 'SafeX, SafeY, SafeZ'")
 
     ' Probe dia override can be changed by the user via a field
-    Dim x2# = UC.Getfielddouble(True, OverrideProbeDiaFld)
-    If ProbeDiameterOvr <> x2 Then
-      ProbeDiameterOvr = x2
+    Dim overridedia# = UC.Getfielddouble(True, OverrideProbeDiaFld)
+    If ProbeDiameterOvr <> overridedia Then
+      ProbeDiameterOvr = overridedia
       ManageToolDiameter(tn)
     End If
 

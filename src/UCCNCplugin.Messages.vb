@@ -65,41 +65,41 @@ Partial Public Class UCCNCplugin
     ' plugin interface
     Private Function PluginMessage(ByVal msg As String)
         Dim bRes As Boolean
-        Dim _ipos1 As Integer
+        Dim colonPos As Integer
 
-        Dim _p1 As String
-        Dim _p2 As String
+        Dim cmdName As String
+        Dim cmdArg As String
 
-        Dim _ispar As Boolean
+        Dim hasArg As Boolean
 
         Try
             ' Only the first colon separates the command name from its argument, so later colons
             ' stay in the argument. Both parts are upper-cased and trimmed, so "SetAuxMacro:
             ' myMacro" stores "MYMACRO".
-            _ipos1 = InStr(msg, ":")
+            colonPos = InStr(msg, ":")
 
             bRes = False
 
-            _p1 = ""
-            _p2 = ""
+            cmdName = ""
+            cmdArg = ""
 
-            _ispar = _ipos1 > 0
-            If _ispar Then
-                _p1 = Left(msg, _ipos1 - 1).ToUpper.Trim
-                _p2 = Mid(msg, _ipos1 + 1).ToUpper.Trim
+            hasArg = colonPos > 0
+            If hasArg Then
+                cmdName = Left(msg, colonPos - 1).ToUpper.Trim
+                cmdArg = Mid(msg, colonPos + 1).ToUpper.Trim
             Else
-                _p1 = msg.ToUpper.Trim
+                cmdName = msg.ToUpper.Trim
             End If
 
             ' Unknown names, and on/off commands with any other argument, leave the Select and
             ' return Nothing.
-            Select Case _p1
+            Select Case cmdName
                 Case "DEBUG"            ' Debug debug on|off
-                    If _p2 = "ON" Then
+                    If cmdArg = "ON" Then
                         _debug = True
                         DebugInfo("Debug ON, version " & _verstr)
                         Return True
-                    ElseIf _p2 = "OFF" Then
+                    ElseIf cmdArg = "OFF" Then
                         DebugInfo("Debug OFF")
                         _debug = False
                         Return True
@@ -120,11 +120,11 @@ Partial Public Class UCCNCplugin
                     Return _internal_log
 
                 Case "EMULATOR"         ' EMULATOR = on|off
-                    If _p2 = "ON" Then
+                    If cmdArg = "ON" Then
                         _emulator = True
                         DebugInfo("Emulator ON")
                         Return True
-                    ElseIf _p2 = "OFF" Then
+                    ElseIf cmdArg = "OFF" Then
                         _emulator = False
                         DebugInfo("Emulator OFF")
                         Return True
@@ -133,11 +133,11 @@ Partial Public Class UCCNCplugin
                     End If
 
                 Case "MYINFOENABLED"    ' MyInfoEnabled=on|off
-                    If _p2 = "ON" Then
+                    If cmdArg = "ON" Then
                         _myinfoenabled = True
                         DebugInfo("MyInfoEnabled ON")
                         Return True
-                    ElseIf _p2 = "OFF" Then
+                    ElseIf cmdArg = "OFF" Then
                         _myinfoenabled = False
                         DebugInfo("MyInfoEnabled OFF")
                         Return True
@@ -150,11 +150,11 @@ Partial Public Class UCCNCplugin
                     ResetProbingPlugin()
 
                 Case "ENABLEG31POST"    ' EnableG31Post=on|off
-                    If _p2 = "ON" Then
+                    If cmdArg = "ON" Then
                         _doG31post = True
                         DebugInfo("G31Post enabled")
                         Return True
-                    ElseIf _p2 = "OFF" Then
+                    ElseIf cmdArg = "OFF" Then
                         _doG31post = False
                         DebugInfo("G31Post disabled")
                         Return True
@@ -163,8 +163,8 @@ Partial Public Class UCCNCplugin
                     End If
 
                 Case "SETG31POST"       ' SetG31Post=<macro_name>
-                    _G31post = _p2
-                    DebugInfo("G31Post is set to '" & _p2 & "'")
+                    _G31post = cmdArg
+                    DebugInfo("G31Post is set to '" & cmdArg & "'")
                     Return True
 
                 Case "GETLASTPROBEMACH" ' GetLastProbeMach
@@ -203,11 +203,11 @@ Partial Public Class UCCNCplugin
                     End If
 
                 Case "ENABLEAUXMACRO"   ' EnableAuxMacro=on|off
-                    If _p2 = "ON" Then
+                    If cmdArg = "ON" Then
                         _doAuxMacro = True
                         DebugInfo("AuxMacro enabled")
                         Return True
-                    ElseIf _p2 = "OFF" Then
+                    ElseIf cmdArg = "OFF" Then
                         _doAuxMacro = False
                         DebugInfo("AuxMacro disabled")
                         Return True
@@ -216,8 +216,8 @@ Partial Public Class UCCNCplugin
                     End If
 
                 Case "SETAUXMACRO"      ' SetAuxMacro=<macro_name>
-                    _AuxMacro = _p2
-                    DebugInfo("AuxMacro is set to '" & _p2 & "'")
+                    _AuxMacro = cmdArg
+                    DebugInfo("AuxMacro is set to '" & cmdArg & "'")
                     Return True
 
                 Case "SETTCP"       ' SetTCP
@@ -226,21 +226,21 @@ Partial Public Class UCCNCplugin
                     If Not _debug Then
                         Return False
                     Else
-                        Return LineSplitter.GetCoordsFromLine(_p2, ToolChangeCoords)
+                        Return LineSplitter.GetCoordsFromLine(cmdArg, ToolChangeCoords)
                     End If
 
                 Case "SETMPP"       ' SetMPP
                     If Not _debug Then
                         Return False
                     Else
-                        Return LineSplitter.GetCoordsFromLine(_p2, MobileProbeCoords)
+                        Return LineSplitter.GetCoordsFromLine(cmdArg, MobileProbeCoords)
                     End If
 
                 Case "SETFPP"       ' SetFPP
                     If Not _debug Then
                         Return False
                     Else
-                        Return LineSplitter.GetCoordsFromLine(_p2, FixedProbeCoords)
+                        Return LineSplitter.GetCoordsFromLine(cmdArg, FixedProbeCoords)
                     End If
 
                 Case "MOVETOTCP"        ' MoveTo ToolChangeCoords
@@ -274,7 +274,7 @@ Partial Public Class UCCNCplugin
                         Return False
                     Else
                         Dim moveto As New AllAxes(Me)
-                        If LineSplitter.GetCoordsFromLine(_p2, moveto) Then
+                        If LineSplitter.GetCoordsFromLine(cmdArg, moveto) Then
                             Return SafeMoveTo(moveto)
                         End If
                     End If
@@ -283,7 +283,7 @@ Partial Public Class UCCNCplugin
                     If Not _debug Then
                         Return False
                     End If
-                    Return CodeSync(_p2)
+                    Return CodeSync(cmdArg)
 
                 Case Else
                     Exit Select
@@ -301,7 +301,7 @@ Partial Public Class UCCNCplugin
     ' Mini-lag (10...19 ms) on UCCNC thread during move
     ''' <summary>
     ''' Runs SafeMoveTo on its own STA background thread while the caller polls every 10 ms with no
-    ''' timeout. The result comes from SMTresult, not from the value SafeMoveTo returns.
+    ''' timeout. The result comes from SafeMoveToResult, not from the value SafeMoveTo returns.
     ''' </summary>
     Private Function CallSafeMoveTo(ByVal move As AllAxes) As Boolean
         Dim thrSafeMoveTo As New Thread(Sub() SafeMoveTo(move))
@@ -317,7 +317,7 @@ Partial Public Class UCCNCplugin
             System.Threading.Thread.Sleep(10)
         End While
         DebugInfo("thrSafeMoveTo finished")
-        Return SMTresult
+        Return SafeMoveToResult
     End Function
 
     Private Sub InfoButton()

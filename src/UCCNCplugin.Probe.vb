@@ -233,7 +233,7 @@ Partial Public Class UCCNCplugin
     ' All parameters must be set from fields
     Private Sub StartProbeThread()
         Dim ProbeFeedRate As Double
-        Dim NotREfMsg As String = ""
+        Dim NotRefMsg As String = ""
         Dim CurrentModals As Modals
         ' Feed rate and modal state are captured before anything is sent. G90 G94 and the probe
         ' moves change them, and they are restored after the probe.
@@ -268,20 +268,20 @@ Partial Public Class UCCNCplugin
         ' clearance axis are only checked when their field group is enabled and an axis is
         ' selected.
         If Not CheckRef(pAxis1) Then
-            NotREfMsg = AxisName(pAxis1)
+            NotRefMsg = AxisName(pAxis1)
         End If
         If IsGroupEnabled("Axis2") And pAxis2 > 0 Then
             If Not CheckRef(pAxis2) Then
-                NotREfMsg &= IIf(NotREfMsg = "", "", ", ") & AxisName(pAxis2)
+                NotRefMsg &= IIf(NotRefMsg = "", "", ", ") & AxisName(pAxis2)
             End If
         End If
         If IsGroupEnabled("AxisC") And pAxisC > 0 Then
             If Not CheckRef(pAxisC) Then
-                NotREfMsg &= IIf(NotREfMsg = "", "", ", ") & AxisName(pAxisC)
+                NotRefMsg &= IIf(NotRefMsg = "", "", ", ") & AxisName(pAxisC)
             End If
         End If
 
-        If NotREfMsg <> "" Then DebugInfoStat("Warning! " & NotREfMsg & " not homed!")
+        If NotRefMsg <> "" Then DebugInfoStat("Warning! " & NotRefMsg & " not homed!")
 
         UC.Switchbutton(True, True, StartProbeBtn)
 

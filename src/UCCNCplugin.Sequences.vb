@@ -328,7 +328,7 @@ Partial Public Class UCCNCplugin
         If Not CodeSync("G90 G94") Then Return
         ' Gage and diameter flags are saved, then overridden for the tool probe: gage only when
         ' EnableGage, diameter never. They are restored with their buttons after the probe.
-        Dim tmp1 As Boolean = Axis1CountGage : Dim tmp2 As Boolean = Axis1CountDia
+        Dim backupAxis1CountGage As Boolean = Axis1CountGage : Dim backupAxis1CountDia As Boolean = Axis1CountDia
         Axis1CountGage = Axis1CountGage And EnableGage : UC.Switchbutton(True, Axis1CountGage, Axis1CountGageBtn)
         Axis1CountDia = False : UC.Switchbutton(True, Axis1CountDia, Axis1CountDiaBtn)
 
@@ -340,8 +340,8 @@ Partial Public Class UCCNCplugin
         CurrentPos.SaveCurrentMach()
         DebugInfo("Start from " & CurrentPos.ToString())
         ToolProbeResult = ToolProbeExec()
-        Axis1CountGage = tmp1 : UC.Switchbutton(True, Axis1CountGage, Axis1CountGageBtn)
-        Axis1CountDia = tmp2 : UC.Switchbutton(True, Axis1CountDia, Axis1CountDiaBtn)
+        Axis1CountGage = backupAxis1CountGage : UC.Switchbutton(True, Axis1CountGage, Axis1CountGageBtn)
+        Axis1CountDia = backupAxis1CountDia : UC.Switchbutton(True, Axis1CountDia, Axis1CountDiaBtn)
 
         CodeSync(CurrentModals.MotionMode & " " & CurrentModals.DistMode & " " & CurrentModals.FeedModeStr & " F" & CurrentFeed.ToString("F4"))
         ' A failed tool probe also triggers the cycle stop button.

@@ -32,8 +32,8 @@ Partial Public Class UCCNCplugin
 	Private _debugtofile As Boolean = False
 	Private _debugfile As String = ""
 	Private _internal_log As New List(Of String)
-	Private atilCnt As Integer = 0
-	Private atilLastDTStr As String = ""
+	Private InternalLogSameStampCount As Integer = 0
+	Private InternalLogLastStamp As String = ""
 
 	Private Sub SetPluginStrings()
 		_verstr = Reflection.Assembly.GetExecutingAssembly.GetName.Version.ToString()
@@ -348,29 +348,29 @@ Partial Public Class UCCNCplugin
 		' Frame 1 is the caller, so the logged method name is whoever called DebugTry. Routing it
 		' through another helper would log that helper's name instead.
 		Dim method As String = New StackFrame(1).GetMethod().Name
-		Dim pag1 = "<" & _debugname & "> [" & method & "] "
+		Dim hdr = "<" & _debugname & "> [" & method & "] "
 		' Each log entry ends with CR LF.
-		Dim pag2 = SplitLines(pag1, str) + Chr(13) + Chr(10)
+		Dim line = SplitLines(hdr, str) + Chr(13) + Chr(10)
 		If _debugtofile Then
-			IO.File.AppendAllText(_debugfile, pag2)
+			IO.File.AppendAllText(_debugfile, line)
 		End If
 		' Unlike DebugInfo, this writes out even when _debug is False, so caught exceptions are
 		' always reported.
-		WriteLines(pag1, str)
+		WriteLines(hdr, str)
 	End Sub
 
 	Friend Sub DebugInfo(ByVal str As String)
 		' As in DebugTry, the logged name is that of the direct caller.
 		Dim method As String = New StackFrame(1).GetMethod().Name
-		Dim pag1 = "<" & _debugname & "> [" & method & "] "
-		Dim pag2 = SplitLines(pag1, str) + Chr(13) + Chr(10)
+		Dim hdr = "<" & _debugname & "> [" & method & "] "
+		Dim line = SplitLines(hdr, str) + Chr(13) + Chr(10)
 		If _debugtofile Then
-			IO.File.AppendAllText(_debugfile, pag2)
+			IO.File.AppendAllText(_debugfile, line)
 		End If
 		' File logging depends only on _debugtofile, which the constructor sets to True. _debug
 		' only controls WriteLines.
 		If _debug Then
-			WriteLines(pag1, str)
+			WriteLines(hdr, str)
 		End If
 	End Sub
 
@@ -777,7 +777,7 @@ Partial Public Class UCCNCplugin
 	Private ProbeOffsetFldBase As Integer = 0
 	Private ReferenceToolNumberFld As Integer = 0
 
-	Private SMTresult As Boolean
+	Private SafeMoveToResult As Boolean
 
 #End Region
 

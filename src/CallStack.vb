@@ -1,4 +1,4 @@
-Module Stuff
+Module CallStack
     ''' <summary>
     ''' Returns the caller chain innermost first, without GetSource itself. Example: "Load &lt; Main
     ''' &lt; Run".
