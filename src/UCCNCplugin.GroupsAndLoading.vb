@@ -365,13 +365,13 @@ Partial Public Class UCCNCplugin
 		OuterCAxis = Axis.aNone
 		OuterC = 0
 
-		InnerCornerSelect = Adv.SelGL0
+		InnerCornerSelect = CornerSelect.None
 		InnerCornerAxis1 = Axis.aNone
 		InnerCornerP1 = 0
 		InnerCornerAxis2 = Axis.aNone
 		InnerCornerP2 = 0
 
-		OuterCornerSelect = Adv.SelGL0
+		OuterCornerSelect = CornerSelect.None
 		OuterCornerAxis1 = Axis.aNone
 		OuterCornerP1 = 0
 		OuterCornerAxis2 = Axis.aNone
@@ -525,7 +525,7 @@ Partial Public Class UCCNCplugin
 			'short version: InnerCornerSelect, InnerCornerAxis1, InnerCornerP1, InnerCornerAxis2, InnerCornerP2
 			If ProbeRWS.Read(axname, "InnerCorner", 5) Then
 				i = 0
-				ProbeRWS.TryParse(axname(PostInc(i)), InnerCornerSelect, Adv.SelGL0)
+				ProbeRWS.TryParse(axname(PostInc(i)), InnerCornerSelect, CornerSelect.None)
 				InnerCornerAxis1 = AxisFromName(axname(PostInc(i)))
 				ProbeRWS.TryParse(axname(PostInc(i)), InnerCornerP1, 0)
 				InnerCornerAxis2 = AxisFromName(axname(PostInc(i)))
@@ -535,7 +535,7 @@ Partial Public Class UCCNCplugin
 			'short version: OuterCornerSelect, OuterCornerAxis1, OuterCornerP1, OuterCornerAxis2, OuterCornerP2
 			If ProbeRWS.Read(axname, "OuterCorner", 5) Then
 				i = 0
-				ProbeRWS.TryParse(axname(PostInc(i)), OuterCornerSelect, Adv.SelGL0)
+				ProbeRWS.TryParse(axname(PostInc(i)), OuterCornerSelect, CornerSelect.None)
 				OuterCornerAxis1 = AxisFromName(axname(PostInc(i)))
 				ProbeRWS.TryParse(axname(PostInc(i)), OuterCornerP1, 0)
 				OuterCornerAxis2 = AxisFromName(axname(PostInc(i)))

@@ -46,8 +46,9 @@ Partial Public Class UCCNCplugin
         Fixed = 3
     End Enum
 
-    Friend Enum Adv
-        SelGL0 = 0      ' no corner selected
+    ' Inner and outer corner choice: none, or corner 1 to 4 as the corner buttons select it
+    Friend Enum CornerSelect
+        None = 0
     End Enum
 
     Friend Enum Axis

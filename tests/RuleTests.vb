@@ -1,4 +1,4 @@
-''' <summary>The rules the jobs rest on: refusals, a missed touch, and the parsing of modals, coordinates and settings.</summary>
+''' <summary>Refusals, a missed touch, and the parsing of modals, coordinates and settings.</summary>
 Public Class RuleTests
     <Theory>
     <InlineData("reset", "Reset is active!")>
